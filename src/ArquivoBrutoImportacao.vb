@@ -38,7 +38,7 @@ Public NotInheritable Class ArquivoBrutoImportacao
         Dim bytes = File.ReadAllBytes(caminho)
         Dim hash As String
         Using sha = SHA256.Create()
-            hash = Convert.ToHexString(sha.ComputeHash(bytes)).ToLowerInvariant()
+            hash = BitConverter.ToString(sha.ComputeHash(bytes)).Replace("-", "").ToLowerInvariant()
         End Using
         Using cmd As New SqlCommand("INSERT INTO dbo.tb_importacao_arquivos_brutos(cliente_id,planilha_id,nome_arquivo,tipo_arquivo,tamanho_bytes,hash_sha256,conteudo) VALUES(@cliente,@planilha,@nome,@tipo,@tamanho,@hash,@conteudo)", conn, transacao)
             cmd.CommandTimeout = 30

@@ -249,8 +249,8 @@ Public NotInheritable Class ImportacaoTabelaService
     Private Shared Function GerarSha256(texto As String) As String
         Using sha As SHA256 = SHA256.Create()
             ' A 32-byte digest becomes 64 lowercase hex characters, which fits VarChar(64).
-            Return Convert.ToHexString(
-                sha.ComputeHash(Encoding.UTF8.GetBytes(texto))).ToLowerInvariant()
+            Return BitConverter.ToString(
+                sha.ComputeHash(Encoding.UTF8.GetBytes(texto))).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 

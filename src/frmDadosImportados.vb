@@ -57,7 +57,7 @@ Public Class frmDadosImportados
         cboImportacao.Dock = DockStyle.Fill
         cboImportacao.DropDownStyle = ComboBoxStyle.DropDownList
         txtPesquisa.Dock = DockStyle.Fill
-        txtPesquisa.PlaceholderText = "Pesquisar em todas as colunas..."
+        txtPesquisa.DefinirDica("Pesquisar em todas as colunas...")
 
         Dim btnLimparFiltros As New Button With {.Text = "Limpar filtros", .Dock = DockStyle.Fill}
         Dim btnExcluirImportacao As New Button With {.Text = "Excluir importação", .Dock = DockStyle.Fill}

@@ -66,9 +66,9 @@ Partial Public Class frmFiltroColuna
         cboOperador.Dock = DockStyle.Fill
         cboOperador.DropDownStyle = ComboBoxStyle.DropDownList
         txtValor1.Dock = DockStyle.Fill
-        txtValor1.PlaceholderText = If(tipoDetectado = "NUMERO", "Informe o valor", "Informe o texto")
+        txtValor1.DefinirDica(If(tipoDetectado = "NUMERO", "Informe o valor", "Informe o texto"))
         txtValor2.Dock = DockStyle.Fill
-        txtValor2.PlaceholderText = If(tipoDetectado = "NUMERO", "Segundo valor", "Segundo texto")
+        txtValor2.DefinirDica(If(tipoDetectado = "NUMERO", "Segundo valor", "Segundo texto"))
         dtpValor1.Dock = DockStyle.Fill
         dtpValor1.Format = DateTimePickerFormat.Short
         dtpValor2.Dock = DockStyle.Fill
@@ -98,7 +98,7 @@ Partial Public Class frmFiltroColuna
         }
 
         txtLocalizar.Width = 270
-        txtLocalizar.PlaceholderText = "Pesquisar valores..."
+        txtLocalizar.DefinirDica("Pesquisar valores...")
 
         Dim btnTodos As New Button() With {.Text = "Marcar todos", .Width = 100, .Height = 30}
         Dim btnNenhum As New Button() With {.Text = "Nenhum", .Width = 80, .Height = 30}

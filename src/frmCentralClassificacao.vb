@@ -1,0 +1,6 @@
+Public Class frmCentralClassificacao
+    Inherits Form
+
+    Public Sub New(idCliente As Integer, cliente As String)
+    End Sub
+End Class

@@ -1,0 +1,5 @@
+Public Class frmImportarDados
+    Inherits Form
+
+    Public Property ClienteIdPreSelecionado As Integer
+End Class

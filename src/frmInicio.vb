@@ -1,0 +1,3 @@
+Public Class frmInicio
+    Inherits Form
+End Class

@@ -1,0 +1,5 @@
+Public Class frmPlanoContas
+    Inherits Form
+
+    Public Property ClienteIdPreSelecionado As Integer
+End Class
