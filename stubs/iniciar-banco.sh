@@ -1,0 +1,39 @@
+#!/usr/bin/env bash
+# Part of the SQL Server stand-in: starts this machine's PostgreSQL (Debian's package), creates the
+# database and the roles that the program's default settings name (My.Settings: NomeBanco,
+# UsuarioBanco, SenhaBanco; for AutenticacaoWindows, the current user of this machine), and applies
+# src/Banco/CriarBanco.sql through the stand-in client. It can run again. Run it as root.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+
+BANCO=GestorAnalytics20
+USUARIO=usuario_exemplo
+SENHA=SENHA_PLACEHOLDER
+USUARIO_SO=$(id -un)
+
+versao=$(ls /usr/lib/postgresql | sort -n | tail -1)
+pg_lsclusters -h | grep -q "^$versao main" || pg_createcluster "$versao" main >/dev/null
+pg_ctlcluster "$versao" main start 2>/dev/null || true
+until su postgres -c "pg_isready -q"; do sleep 1; done
+
+psql_pg() { su postgres -c "psql -v ON_ERROR_STOP=1 -qAt $*"; }
+psql_pg "-c \"DO \\\$\\\$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO') THEN CREATE ROLE $USUARIO LOGIN PASSWORD '$SENHA'; END IF;
+  IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO_SO') THEN CREATE ROLE \\\"$USUARIO_SO\\\" LOGIN; END IF;
+END \\\$\\\$;\""
+psql_pg "-c \"GRANT $USUARIO TO \\\"$USUARIO_SO\\\"\"" 2>/dev/null || true
+if [ -z "$(psql_pg "-c \"SELECT 1 FROM pg_database WHERE datname = '$BANCO'\"")" ]; then
+  psql_pg "-c 'CREATE DATABASE \"$BANCO\" OWNER $USUARIO'"
+fi
+# T-SQL's + between strings, and the dbo schema first on the path, as SQL Server resolves names.
+psql_pg "-d $BANCO -c \"CREATE SCHEMA IF NOT EXISTS dbo AUTHORIZATION $USUARIO;
+  ALTER DATABASE \\\"$BANCO\\\" SET search_path = dbo, public;
+  DO \\\$\\\$ BEGIN
+    IF NOT EXISTS (SELECT 1 FROM pg_operator o JOIN pg_namespace n ON n.oid = o.oprnamespace WHERE n.nspname = 'dbo' AND o.oprname = '+') THEN
+      CREATE OPERATOR dbo.+ (leftarg = text, rightarg = text, function = textcat);
+    END IF;
+  END \\\$\\\$;\""
+
+dotnet build stubs/ExecutarScript/ExecutarScript.vbproj -nologo -v q -o stubs/ExecutarScript/bin/saida >/dev/null
+mono stubs/ExecutarScript/bin/saida/ExecutarScript.exe src/Banco/CriarBanco.sql \
+  "Data Source=localhost\\SQLEXPRESS;Initial Catalog=$BANCO;User ID=$USUARIO;Password=$SENHA"
