@@ -1,0 +1,14 @@
+#!/usr/bin/env bash
+# Starts GestorAnalytics 2.0 under Mono with the SQL Server stand-in (stubs/iniciar-banco.sh) running,
+# on the display there is or on Xvfb (:98) when there is none.
+set -euo pipefail
+cd "$(dirname "$0")"
+bash stubs/iniciar-banco.sh
+dotnet build src/GestosAnalytics20.vbproj -nologo -v q
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :98 -screen 0 1366x900x24 >/dev/null 2>&1 &
+  export DISPLAY=:98
+  sleep 1
+fi
+export MONO_IOMAP=all
+exec mono src/bin/Debug/net48/GestosAnalytics20.exe

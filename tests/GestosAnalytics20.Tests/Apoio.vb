@@ -1,0 +1,103 @@
+Imports System.Reflection
+
+''' <summary>
+''' Answers the modal windows that the code under test opens, so that no test waits for a person.
+''' A message box is recorded in Mensagens (its text) and closed with Resposta. A form of a type
+''' given to AoAbrir is handed to that action, which must close it; any other modal form is recorded
+''' in Abertas and closed with Cancel.
+''' </summary>
+Public NotInheritable Class Dialogos
+    Implements IDisposable
+
+    Public ReadOnly Property Mensagens As New List(Of String)
+    Public ReadOnly Property Abertas As New List(Of Form)
+    Public Property Resposta As DialogResult = DialogResult.Yes
+
+    Private ReadOnly acoes As New Dictionary(Of Type, Action(Of Form))
+    Private ReadOnly tratadas As New HashSet(Of Form)
+    Private ReadOnly relogio As New Timer With {.Interval = 20}
+
+    Public Sub New()
+        AddHandler relogio.Tick, AddressOf Verificar
+        relogio.Start()
+    End Sub
+
+    Public Sub AoAbrir(Of T As Form)(acao As Action(Of T))
+        acoes(GetType(T)) = Sub(f) acao(DirectCast(f, T))
+    End Sub
+
+    Public ReadOnly Property UltimaMensagem As String
+        Get
+            Return If(Mensagens.Count = 0, "", Mensagens(Mensagens.Count - 1))
+        End Get
+    End Property
+
+    Private Sub Verificar(sender As Object, e As EventArgs)
+        For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+            If Not f.Visible OrElse Not f.Modal OrElse tratadas.Contains(f) Then Continue For
+            tratadas.Add(f)
+
+            If f.GetType().Name = "MessageBoxForm" Then
+                Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                Mensagens.Add(f.Text & ": " & CStr(campo?.GetValue(f)))
+                f.DialogResult = Resposta
+            ElseIf acoes.ContainsKey(f.GetType()) Then
+                acoes(f.GetType())(f)
+            Else
+                Abertas.Add(f)
+                f.DialogResult = DialogResult.Cancel
+            End If
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        relogio.Stop()
+        relogio.Dispose()
+    End Sub
+End Class
+
+''' <summary>Helpers that reach the screens and the database the way the program does.</summary>
+Public Module Apoio
+
+    ''' <summary>Shows the form, so that its Load runs, and lets the pending events run.</summary>
+    Public Function Abrir(Of T As Form)(tela As T) As T
+        tela.Show()
+        Application.DoEvents()
+        Return tela
+    End Function
+
+    ''' <summary>Calls a private member (an event handler, say) of the object by name.</summary>
+    Public Function Chamar(alvo As Object, nome As String, ParamArray argumentos As Object()) As Object
+        Dim metodo = alvo.GetType().GetMethod(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static)
+        Try
+            Return metodo.Invoke(alvo, argumentos)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ''' <summary>Calls a handler with a Nothing sender and empty EventArgs.</summary>
+    Public Sub Clicar(alvo As Object, nome As String)
+        Chamar(alvo, nome, Nothing, EventArgs.Empty)
+    End Sub
+
+    Public Function Escalar(sql As String, ParamArray valores As Object()) As Object
+        Using conn = Conexao.Abrir()
+            conn.Open()
+            Using cmd As New SqlCommand(sql, conn)
+                For i = 0 To valores.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, valores(i))
+                Next
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>A new client with a unique name, so that tests never see each other's data.</summary>
+    Public Function NovoCliente(Optional ativo As Boolean = True) As (Id As Integer, Nome As String)
+        Dim nome = "Cliente teste " & Guid.NewGuid().ToString("N").Substring(0, 10)
+        Dim id = CInt(Escalar("INSERT INTO tb_clientes(razao_social, ativo) VALUES(@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS int);", nome, ativo))
+        Return (id, nome)
+    End Function
+
+End Module

@@ -1,0 +1,18 @@
+#!/usr/bin/env bash
+# Builds the program and its tests and runs every test under Mono, against the SQL Server stand-in
+# (stubs/iniciar-banco.sh), on the display there is or on Xvfb when there is none.
+# Arguments go to the xunit runner (e.g. -method "*InicioTestes*").
+set -euo pipefail
+cd "$(dirname "$0")/.."
+bash stubs/iniciar-banco.sh
+dotnet build tests/GestosAnalytics20.Tests/GestosAnalytics20.Tests.vbproj -nologo -v q
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :97 -screen 0 1366x900x24 >/dev/null 2>&1 &
+  trap 'kill $!' EXIT
+  export DISPLAY=:97
+  sleep 1
+fi
+export MONO_IOMAP=all
+pacotes=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+mono "$pacotes/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
+  tests/GestosAnalytics20.Tests/bin/Debug/net48/GestosAnalytics20.Tests.dll -noappdomain -parallel none "$@"
