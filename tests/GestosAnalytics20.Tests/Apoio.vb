@@ -100,4 +100,22 @@ Public Module Apoio
         Return (id, nome)
     End Function
 
+    ''' <summary>A table with these columns (all text) and rows, as a source that ImportacaoTabelaService takes.</summary>
+    Public Function Tabela(colunas As String(), ParamArray linhas As Object()()) As DataTable
+        Dim t As New DataTable()
+        For Each c In colunas
+            t.Columns.Add(c)
+        Next
+        For Each l In linhas
+            t.Rows.Add(l)
+        Next
+        Return t
+    End Function
+
+    ''' <summary>Imports the table for the client as the program does, under a unique source name; returns the planilha id.</summary>
+    Public Function NovaImportacao(clienteId As Integer, tabela As DataTable) As Integer
+        Dim origem = "teste_" & Guid.NewGuid().ToString("N").Substring(0, 10)
+        Return ImportacaoTabelaService.Importar(clienteId, origem, origem, tabela)
+    End Function
+
 End Module
