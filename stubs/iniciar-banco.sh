@@ -13,10 +13,10 @@ USUARIO_SO=$(id -un)
 
 versao=$(ls /usr/lib/postgresql | sort -n | tail -1)
 pg_lsclusters -h | grep -q "^$versao main" || pg_createcluster "$versao" main >/dev/null
-pg_ctlcluster "$versao" main start 2>/dev/null || true
+pg_ctlcluster "$versao" main start >/dev/null 2>&1 || true
 until su postgres -c "pg_isready -q"; do sleep 1; done
 
-psql_pg() { su postgres -c "psql -v ON_ERROR_STOP=1 -qAt $*"; }
+psql_pg() { su postgres -c "PGOPTIONS=--client-min-messages=warning psql -v ON_ERROR_STOP=1 -qAt $*"; }
 psql_pg "-c \"DO \\\$\\\$ BEGIN
   IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO') THEN CREATE ROLE $USUARIO LOGIN PASSWORD '$SENHA'; END IF;
   IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO_SO') THEN CREATE ROLE \\\"$USUARIO_SO\\\" LOGIN; END IF;
