@@ -161,7 +161,7 @@ Namespace Microsoft.Data.SqlClient
                     nivel += 1
                 ElseIf c = ")"c Then
                     nivel -= 1
-                ElseIf nivel = 0 AndAlso (pos = 0 OrElse Not EhPalavra(s(pos - 1))) Then
+                ElseIf nivel = 0 AndAlso (pos = 0 OrElse Not EhPalavra(s(pos - 1)) OrElse Not EhPalavra(c)) Then
                     Dim palavra = PalavraEm(s, pos)
                     If contarCase AndAlso palavra.Equals("CASE", StringComparison.OrdinalIgnoreCase) Then
                         casos += 1
