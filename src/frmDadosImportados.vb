@@ -172,14 +172,10 @@ Public Class frmDadosImportados
             tabelaAtual = New DataTable()
             tabelaAtual.Columns.Add("Nº Linha", GetType(Integer))
 
+            Dim colunasPorNomeOriginal As New Dictionary(Of String, DataColumn)()
             For Each nomeColuna In dtDados.AsEnumerable().Select(Function(r) r.Field(Of String)("nome_coluna")).Distinct()
                 Dim nomeUnico = ObterNomeUnico(nomeColuna)
-                tabelaAtual.Columns.Add(nomeUnico, GetType(String))
-            Next
-
-            Dim colunasPorNomeOriginal As New Dictionary(Of String, DataColumn)(StringComparer.OrdinalIgnoreCase)
-            For Each coluna As DataColumn In tabelaAtual.Columns
-                colunasPorNomeOriginal(coluna.ColumnName) = coluna
+                colunasPorNomeOriginal(nomeColuna) = tabelaAtual.Columns.Add(nomeUnico, GetType(String))
             Next
 
             ' The query is ordered by numero_linha and GroupBy keeps first-seen order, so rows
