@@ -31,8 +31,9 @@ Partial Public Class frmFiltroColuna
         valoresIniciais = selecionados
         tipoDetectado = DetectarTipo(valores)
         ' Selection set compares in current culture and ignores case, so "abc" and "ABC" count as
-        ' one ticked value.
-        _ValoresSelecionados = New HashSet(Of String)(StringComparer.CurrentCultureIgnoreCase)
+        ' one ticked value. A Nothing initial set means no filter was active yet, so every value
+        ' starts ticked.
+        _ValoresSelecionados = New HashSet(Of String)(If(selecionados, valores.AsEnumerable()), StringComparer.CurrentCultureIgnoreCase)
         MontarTela(nomeColuna)
         ' Runs before RestaurarFiltroAvancado, so restored dates override the suggested range.
         SugerirIntervaloDatas(valores)
@@ -160,9 +161,7 @@ Partial Public Class frmFiltroColuna
         lista.Items.Clear()
 
         For Each valor In todosValores.Where(Function(v) String.IsNullOrWhiteSpace(pesquisa) OrElse v.IndexOf(pesquisa, StringComparison.CurrentCultureIgnoreCase) >= 0)
-            ' A Nothing initial set means no filter was active yet, so every value starts ticked.
-            Dim marcado As Boolean = valoresIniciais Is Nothing OrElse valoresIniciais.Contains(valor)
-            If ValoresSelecionados.Contains(valor) Then marcado = True
+            Dim marcado As Boolean = ValoresSelecionados.Contains(valor)
             ' Empty values appear as "(Vazios)" and SalvarMarcacoesVisiveis maps that label back
             ' to "" when saving.
             lista.Items.Add(If(valor = "", "(Vazios)", valor), marcado)
