@@ -3,10 +3,11 @@
 # database and the roles that the program's default settings name (My.Settings: NomeBanco,
 # UsuarioBanco, SenhaBanco; for AutenticacaoWindows, the current user of this machine), and applies
 # src/Banco/CriarBanco.sql through the stand-in client. It can run again. Run it as root.
+# An argument names another database to prepare the same way (the tests use their own).
 set -euo pipefail
 cd "$(dirname "$0")/.."
 
-BANCO=GestorAnalytics20
+BANCO=${1:-GestorAnalytics20}
 USUARIO=usuario_exemplo
 SENHA=SENHA_PLACEHOLDER
 USUARIO_SO=$(id -un)

@@ -1,10 +1,10 @@
 #!/usr/bin/env bash
 # Builds the program and its tests and runs every test under Mono, against the SQL Server stand-in
-# (stubs/iniciar-banco.sh), on the display there is or on Xvfb when there is none.
+# (stubs/iniciar-banco.sh) in a database of their own, on the display there is or on Xvfb when there is none.
 # Arguments go to the xunit runner (e.g. -method "*InicioTestes*").
 set -euo pipefail
 cd "$(dirname "$0")/.."
-bash stubs/iniciar-banco.sh
+bash stubs/iniciar-banco.sh GestorAnalytics20_testes
 dotnet build tests/GestosAnalytics20.Tests/GestosAnalytics20.Tests.vbproj -nologo -v q
 if [ -z "${DISPLAY:-}" ]; then
   Xvfb :97 -screen 0 1366x900x24 >/dev/null 2>&1 &

@@ -18,6 +18,7 @@ Public NotInheritable Class Dialogos
     Private ReadOnly relogio As New Timer With {.Interval = 20}
 
     Public Sub New()
+        UsarBancoDeTestes()
         AddHandler relogio.Tick, AddressOf Verificar
         relogio.Start()
     End Sub
@@ -81,7 +82,16 @@ Public Module Apoio
         Chamar(alvo, nome, Nothing, EventArgs.Empty)
     End Sub
 
+    ''' <summary>
+    ''' The tests keep their data in a database of their own (tests/executar.sh prepares it). The
+    ''' settings saved here belong to the test runner, not to the program.
+    ''' </summary>
+    Public Sub UsarBancoDeTestes()
+        Global.Gestos_Analytics_2._0.My.MySettings.Default.NomeBanco = "GestorAnalytics20_testes"
+    End Sub
+
     Public Function Escalar(sql As String, ParamArray valores As Object()) As Object
+        UsarBancoDeTestes()
         Using conn = Conexao.Abrir()
             conn.Open()
             Using cmd As New SqlCommand(sql, conn)

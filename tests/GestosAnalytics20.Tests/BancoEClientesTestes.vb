@@ -6,7 +6,7 @@ Public Class BancoEClientesTestes
 
         Using d As New Dialogos(), tela = Abrir(New frmConfigurarBanco())
             tela.btnTestar.PerformClick()
-            Assert.Contains("Conexão realizada com sucesso no banco GestorAnalytics20.", d.UltimaMensagem)
+            Assert.Contains("Conexão realizada com sucesso no banco GestorAnalytics20_testes.", d.UltimaMensagem)
 
             tela.txtBanco.Text = "BancoQueNaoExiste"
             tela.btnTestar.PerformClick()
