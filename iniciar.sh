@@ -3,6 +3,7 @@
 # on the display there is or on Xvfb (:98) when there is none.
 set -euo pipefail
 cd "$(dirname "$0")"
+bash instalar-dependencias.sh
 bash stubs/iniciar-banco.sh
 dotnet build src/GestosAnalytics20.vbproj -nologo -v q
 if [ -z "${DISPLAY:-}" ]; then

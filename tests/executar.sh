@@ -4,6 +4,7 @@
 # Arguments go to the xunit runner (e.g. -method "*InicioTestes*").
 set -euo pipefail
 cd "$(dirname "$0")/.."
+bash instalar-dependencias.sh
 bash stubs/iniciar-banco.sh GestorAnalytics20_testes
 dotnet build tests/GestosAnalytics20.Tests/GestosAnalytics20.Tests.vbproj -nologo -v q
 if [ -z "${DISPLAY:-}" ]; then
