@@ -20,4 +20,19 @@ Public Class InicioTestes
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SemConexaoAbreAConfiguracaoDoBancoPrimeiro()
+        Using d As New Dialogos()
+            Global.Gestos_Analytics_2._0.My.MySettings.Default.NomeBanco = "BancoQueNaoExiste"
+            Try
+                Using tela = Abrir(New frmInicio())
+                    Assert.IsType(Of frmConfigurarBanco)(d.Abertas.First())
+                    Assert.Contains("Erro ao carregar clientes", d.UltimaMensagem)
+                End Using
+            Finally
+                UsarBancoDeTestes()
+            End Try
+        End Using
+    End Sub
+
 End Class
