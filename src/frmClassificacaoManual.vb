@@ -375,4 +375,9 @@ Public Class frmClassificacaoManual
 
     End Function
 
+    Private Sub btnCancelar_Click(sender As Object, e As EventArgs) Handles btnCancelar.Click
+        ' Hosted in frmCentralClassificacao, the window this form stands in is the central.
+        CType(TopLevelControl, Form).Close()
+    End Sub
+
 End Class

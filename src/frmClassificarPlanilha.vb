@@ -334,4 +334,9 @@ Public Class frmClassificarPlanilha
         ' The totals are re-read once the dialog closes, however it was closed.
         CarregarResumo(clienteId.Value, planilhaId.Value)
     End Sub
+
+    Private Sub btnCancelar_Click(sender As Object, e As EventArgs) Handles btnCancelar.Click
+        ' Hosted in frmCentralClassificacao, the window this form stands in is the central.
+        CType(TopLevelControl, Form).Close()
+    End Sub
 End Class

@@ -1123,4 +1123,8 @@ Public Class frmConfigurarColunas
         Return "Nenhuma"
     End Function
 
+    Private Sub btnCancelar_Click(sender As Object, e As EventArgs) Handles btnCancelar.Click
+        Close()
+    End Sub
+
 End Class
