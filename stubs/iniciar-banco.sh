@@ -37,3 +37,16 @@ psql_pg "-d $BANCO -c \"CREATE SCHEMA IF NOT EXISTS dbo AUTHORIZATION $USUARIO;
 dotnet build stubs/ExecutarScript/ExecutarScript.vbproj -nologo -v q -o stubs/ExecutarScript/bin/saida >/dev/null
 mono stubs/ExecutarScript/bin/saida/ExecutarScript.exe src/Banco/CriarBanco.sql \
   "Data Source=localhost\\SQLEXPRESS;Initial Catalog=$BANCO;User ID=$USUARIO;Password=$SENHA"
+
+# Another system's database for frmImportarOdbc, with a table of 3 rows by 4 columns, read through
+# ODBC: Driver={PostgreSQL Unicode};Server=127.0.0.1;Port=5432;Database=origem_odbc_teste;Uid=usuario_exemplo;Pwd=SENHA_PLACEHOLDER
+ORIGEM=origem_odbc_teste
+if [ -z "$(psql_pg "-c \"SELECT 1 FROM pg_database WHERE datname = '$ORIGEM'\"")" ]; then
+  psql_pg "-c 'CREATE DATABASE $ORIGEM OWNER $USUARIO'"
+  psql_pg "-d $ORIGEM" <<SQL
+SET ROLE $USUARIO;
+CREATE TABLE lancamentos (data date, historico varchar(60), conta varchar(20), valor numeric(12,2));
+INSERT INTO lancamentos VALUES ('2024-01-05', 'Venda de mercadorias', '3.1.01', 1500.00),
+  ('2024-01-10', 'Aluguel', '4.2.03', -800.00), ('2024-01-15', 'Energia elétrica', '4.2.05', -215.37);
+SQL
+fi
