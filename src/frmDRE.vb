@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports Microsoft.Data.SqlClient
 
 ''' <summary>
@@ -157,7 +156,7 @@ Public Class frmDRE
             For Each l As DataRow In lancamentos.Rows
                 Dim data As Date
                 Dim valor As Decimal
-                If Not Date.TryParse(Convert.ToString(l("data")), data) OrElse Not TentarDecimal(Convert.ToString(l("valor")), valor) Then Continue For
+                If Not Date.TryParse(Convert.ToString(l("data")), data) OrElse Not frmDadosImportados.TentarDecimal(Convert.ToString(l("valor")), valor) Then Continue For
                 Dim mes = (data.Year - inicio.Year) * 12 + data.Month - inicio.Month
                 If mes < 0 OrElse mes >= meses Then Continue For
                 Dim id = CInt(l("plano_conta_id"))
@@ -217,15 +216,4 @@ Public Class frmDRE
         linha.DefaultCellStyle.ForeColor = texto
         If negrito Then linha.DefaultCellStyle.Font = New Font(dgvDre.Font, FontStyle.Bold)
     End Sub
-
-    ''' <summary>
-    ''' Reads an amount as frmDadosImportados' filters do: "R$" removed; a comma means pt-BR, else
-    ''' invariant culture first, then the current one.
-    ''' </summary>
-    Private Function TentarDecimal(texto As String, ByRef valor As Decimal) As Boolean
-        Dim limpo = texto.Trim().Replace("R$", "").Trim()
-        If limpo.Contains(",") Then Return Decimal.TryParse(limpo, NumberStyles.Any, CultureInfo.GetCultureInfo("pt-BR"), valor)
-        Return Decimal.TryParse(limpo, NumberStyles.Any, CultureInfo.InvariantCulture, valor) OrElse
-               Decimal.TryParse(limpo, NumberStyles.Any, CultureInfo.CurrentCulture, valor)
-    End Function
 End Class

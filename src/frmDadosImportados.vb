@@ -470,7 +470,7 @@ Public Class frmDadosImportados
     ''' Without a comma, invariant culture is tried first, so "1.234" gives 1.234. NumberStyles.Any
     ''' also accepts signs, parentheses and exponents.
     ''' </summary>
-    Private Function TentarDecimal(texto As String, ByRef valor As Decimal) As Boolean
+    Friend Shared Function TentarDecimal(texto As String, ByRef valor As Decimal) As Boolean
         Dim limpo = texto.Trim().Replace("R$", "").Trim()
 
         If limpo.Contains(",") Then
