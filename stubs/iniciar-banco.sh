@@ -35,7 +35,7 @@ psql_pg "-d $BANCO -c \"CREATE SCHEMA IF NOT EXISTS dbo AUTHORIZATION $USUARIO;
     END IF;
   END \\\$\\\$;\""
 
-dotnet build stubs/ExecutarScript/ExecutarScript.vbproj -nologo -v q -o stubs/ExecutarScript/bin/saida >/dev/null
+dotnet build stubs/ExecutarScript/ExecutarScript.vbproj -nologo -v q -o stubs/ExecutarScript/bin/saida
 mono stubs/ExecutarScript/bin/saida/ExecutarScript.exe src/Banco/CriarBanco.sql \
   "Data Source=localhost\\SQLEXPRESS;Initial Catalog=$BANCO;User ID=$USUARIO;Password=$SENHA"
 
