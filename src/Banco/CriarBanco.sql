@@ -151,3 +151,32 @@ BEGIN
     );
 END
 GO
+
+-- Automatic classification of one import: each PENDENTE entry whose field in a rule's column
+-- equals the rule's value takes the rule's account. Entries already classified are kept.
+CREATE OR ALTER PROCEDURE dbo.sp_classificar_planilha
+    @cliente_id INT,
+    @planilha_id INT
+AS
+BEGIN
+    SET NOCOUNT ON;
+
+    UPDATE tb_lancamentos_classificados
+    SET
+        plano_conta_id = r.plano_conta_id,
+        status_classificacao = 'CLASSIFICADO',
+        origem_classificacao = 'AUTOMATICA',
+        data_classificacao = GETDATE()
+    FROM tb_regras_classificacao r
+    INNER JOIN tb_planilha_campos c
+        ON c.planilha_id = r.planilha_id
+       AND c.nome_coluna = r.nome_coluna
+       AND c.valor_coluna = r.valor_coluna
+    WHERE r.cliente_id = @cliente_id
+      AND r.planilha_id = @planilha_id
+      AND tb_lancamentos_classificados.cliente_id = @cliente_id
+      AND tb_lancamentos_classificados.planilha_id = @planilha_id
+      AND tb_lancamentos_classificados.numero_linha = c.numero_linha
+      AND tb_lancamentos_classificados.status_classificacao = 'PENDENTE';
+END
+GO
