@@ -20,6 +20,9 @@ Public Class frmRegrasClassificacao
     Friend ReadOnly dgvValores As New DataGridView()
     Private ReadOnly colConta As New DataGridViewComboBoxColumn()
 
+    ''' <summary>The client's analytic accounts by the text the account column shows.</summary>
+    Private ReadOnly contas As New Dictionary(Of String, Integer)
+
     ''' <summary>Read in Load, since the callers set it after the constructor. Above zero it locks the client.</summary>
     Public Property ClienteIdPreSelecionado As Integer
 
@@ -72,19 +75,15 @@ Public Class frmRegrasClassificacao
         lblMensagem.ForeColor = Color.FromArgb(105, 120, 135)
 
         dgvValores.Dock = DockStyle.Fill
-        dgvValores.AutoGenerateColumns = False
         dgvValores.AllowUserToAddRows = False
         dgvValores.AllowUserToDeleteRows = False
         dgvValores.RowHeadersVisible = False
         dgvValores.BackgroundColor = Color.White
-        dgvValores.Columns.Add(New DataGridViewTextBoxColumn With {
-            .DataPropertyName = "valor_coluna", .HeaderText = "Valor", .ReadOnly = True, .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
-        dgvValores.Columns.Add(New DataGridViewTextBoxColumn With {
-            .DataPropertyName = "quantidade", .HeaderText = "Lançamentos", .ReadOnly = True, .Width = 110})
-        colConta.DataPropertyName = "plano_conta_id"
+        dgvValores.Columns.Add(New DataGridViewTextBoxColumn With {.HeaderText = "Valor", .ReadOnly = True, .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
+        dgvValores.Columns.Add(New DataGridViewTextBoxColumn With {.HeaderText = "Lançamentos", .ReadOnly = True, .Width = 110})
+        ' The items are the accounts' texts, since Mono's combo cells show the value, not a
+        ' DisplayMember.
         colConta.HeaderText = "Conta analítica"
-        colConta.DisplayMember = "descricao"
-        colConta.ValueMember = "id"
         colConta.Width = 340
         colConta.FlatStyle = FlatStyle.Flat
         dgvValores.Columns.Add(colConta)
@@ -192,7 +191,7 @@ Public Class frmRegrasClassificacao
     ''' </summary>
     Private Sub CarregarPlanilhasEContas()
         cboColuna.DataSource = Nothing
-        dgvValores.DataSource = Nothing
+        dgvValores.Rows.Clear()
 
         Dim clienteId = Selecionado(cboCliente)
         If clienteId Is Nothing Then Exit Sub
@@ -207,7 +206,7 @@ Public Class frmRegrasClassificacao
             ORDER BY data_importacao DESC
         ", clienteId), "descricao", "id")
 
-        Dim contas = Consultar("
+        Dim tabela = Consultar("
             SELECT p.id, p.classificacao + ' - ' + p.nome_conta AS descricao
             FROM tb_plano_contas p
             WHERE p.cliente_id = @cliente_id
@@ -217,14 +216,19 @@ Public Class frmRegrasClassificacao
                   WHERE filho.cliente_id = p.cliente_id AND filho.conta_pai_id = p.id AND filho.ativa = 1)
             ORDER BY p.classificacao, p.codigo_original
         ", clienteId)
+        contas.Clear()
+        colConta.Items.Clear()
         ' A blank first item lets a value be left with no account, and so with no rule.
-        contas.Rows.InsertAt(contas.NewRow(), 0)
-        colConta.DataSource = contas
+        colConta.Items.Add("")
+        For Each conta As DataRow In tabela.Rows
+            contas(conta("descricao").ToString()) = CInt(conta("id"))
+            colConta.Items.Add(conta("descricao").ToString())
+        Next
     End Sub
 
     ''' <summary>The import's columns marked "Usar Classificação" in frmConfigurarColunas.</summary>
     Private Sub CarregarColunas()
-        dgvValores.DataSource = Nothing
+        dgvValores.Rows.Clear()
 
         Dim clienteId = Selecionado(cboCliente)
         Dim planilhaId = Selecionado(cboPlanilha)
@@ -254,20 +258,26 @@ Public Class frmRegrasClassificacao
         If coluna Is Nothing Then Exit Sub
 
         Dim valores = Consultar("
-            SELECT c.valor_coluna, COUNT(*) AS quantidade, MAX(r.plano_conta_id) AS plano_conta_id
+            SELECT c.valor_coluna, COUNT(*) AS quantidade, MAX(p.classificacao + ' - ' + p.nome_conta) AS conta
             FROM tb_planilha_campos c
             LEFT JOIN tb_regras_classificacao r
                 ON r.cliente_id = @cliente_id
                AND r.planilha_id = c.planilha_id
                AND r.nome_coluna = c.nome_coluna
                AND r.valor_coluna = c.valor_coluna
+            LEFT JOIN tb_plano_contas p ON p.id = r.plano_conta_id
             WHERE c.planilha_id = @planilha_id
               AND c.nome_coluna = @nome_coluna
             GROUP BY c.valor_coluna
             ORDER BY COUNT(*) DESC, c.valor_coluna
         ", Selecionado(cboCliente), Selecionado(cboPlanilha), coluna)
 
-        dgvValores.DataSource = valores
+        dgvValores.Rows.Clear()
+        For Each valor As DataRow In valores.Rows
+            ' A rule whose account is no longer analytic shows blank, as the list lacks it.
+            Dim conta = valor("conta").ToString()
+            dgvValores.Rows.Add(valor("valor_coluna"), valor("quantidade"), If(contas.ContainsKey(conta), conta, ""))
+        Next
         lblMensagem.Text = valores.Rows.Count & " valor(es) distinto(s). Escolha a conta analítica de cada valor e salve."
     End Sub
 
@@ -276,9 +286,7 @@ Public Class frmRegrasClassificacao
     ''' has an account.
     ''' </summary>
     Private Sub btnSalvar_Click(sender As Object, e As EventArgs) Handles btnSalvar.Click
-        Dim valores = TryCast(dgvValores.DataSource, DataTable)
-
-        If valores Is Nothing Then
+        If dgvValores.Rows.Count = 0 Then
             MessageBox.Show("Selecione o cliente, a importação e a coluna.")
             Exit Sub
         End If
@@ -308,11 +316,12 @@ Public Class frmRegrasClassificacao
                         cmd.Parameters.Add("@valor_coluna", SqlDbType.NVarChar)
                         cmd.Parameters.Add("@plano_conta_id", SqlDbType.Int)
 
-                        For Each linha As DataRow In valores.Rows
-                            If IsDBNull(linha("plano_conta_id")) Then Continue For
+                        For Each linha As DataGridViewRow In dgvValores.Rows
+                            Dim conta = CStr(linha.Cells(2).Value)
+                            If String.IsNullOrEmpty(conta) Then Continue For
 
-                            cmd.Parameters("@valor_coluna").Value = linha("valor_coluna")
-                            cmd.Parameters("@plano_conta_id").Value = linha("plano_conta_id")
+                            cmd.Parameters("@valor_coluna").Value = linha.Cells(0).Value
+                            cmd.Parameters("@plano_conta_id").Value = contas(conta)
                             cmd.ExecuteNonQuery()
                         Next
                     End Using

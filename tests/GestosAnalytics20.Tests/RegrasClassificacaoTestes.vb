@@ -20,12 +20,11 @@ Public Class RegrasClassificacaoTestes
             tela.cboColuna.SelectedIndex = 0
             Clicar(tela, "cboColuna_SelectionChangeCommitted")
 
-            Dim contas = DirectCast(DirectCast(tela.dgvValores.Columns(2), DataGridViewComboBoxColumn).DataSource, DataTable)
-            Assert.Equal({DBNull.Value, CObj(analitica)}, contas.AsEnumerable().Select(Function(r) r("id")))
+            Assert.Equal({"", "3.1 - 3.1"}, DirectCast(tela.dgvValores.Columns(2), DataGridViewComboBoxColumn).Items.Cast(Of String)())
             Dim linhas = tela.dgvValores.Rows
             Assert.Equal({"ALFA", "2", "BETA", "1"}, {linhas(0).Cells(0).Value, linhas(0).Cells(1).Value, linhas(1).Cells(0).Value, linhas(1).Cells(1).Value}.Select(Function(v) CStr(v)))
 
-            linhas(0).Cells(2).Value = analitica
+            linhas(0).Cells(2).Value = "3.1 - 3.1"
             Clicar(tela, "btnSalvar_Click")
             Assert.EndsWith("Regras salvas com sucesso.", d.UltimaMensagem)
             Const Regras = "SELECT COUNT(*) FROM tb_regras_classificacao WHERE planilha_id = @p0 AND valor_coluna = @p1 AND plano_conta_id = @p2"
@@ -33,8 +32,9 @@ Public Class RegrasClassificacaoTestes
 
             ' Reloaded, the value shows its rule's account; cleared and saved, the rule is gone.
             Clicar(tela, "cboColuna_SelectionChangeCommitted")
-            Assert.Equal(analitica, tela.dgvValores.Rows(0).Cells(2).Value)
-            tela.dgvValores.Rows(0).Cells(2).Value = DBNull.Value
+            Assert.Equal("3.1 - 3.1", tela.dgvValores.Rows(0).Cells(2).Value)
+            tela.dgvValores.Rows(0).Cells(2).Value = ""
+
             Clicar(tela, "btnSalvar_Click")
             Assert.Equal(0, CInt(Escalar(Regras.Replace("valor_coluna = @p1 AND plano_conta_id = @p2", "1 = 1"), planilhaId)))
         End Using
