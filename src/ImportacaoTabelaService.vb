@@ -16,13 +16,19 @@ Public NotInheritable Class ImportacaoTabelaService
 
     ''' <summary>
     ''' Returns the new planilha id. Throws for a client id of 0 or less, for a null or empty table,
-    ''' and when this client already has the same content hash.
+    ''' and when this client already has the same content hash. The history event takes tipo, abas
+    ''' and mensagem; extra, when given, runs in the same transaction with the new planilha id after
+    ''' the count check.
     ''' </summary>
     Public Shared Function Importar(
         clienteId As Integer,
         nomeOrigem As String,
         identificadorOrigem As String,
-        tabela As DataTable) As Integer
+        tabela As DataTable,
+        Optional tipo As String = "ODBC",
+        Optional abas As Integer = 1,
+        Optional mensagem As String = "Origem ODBC somente leitura. Integridade conferida: 100%",
+        Optional extra As Action(Of SqlConnection, SqlTransaction, Integer) = Nothing) As Integer
 
         If clienteId <= 0 Then Throw New ArgumentException("Cliente inválido.")
         If tabela Is Nothing OrElse tabela.Rows.Count = 0 Then
@@ -49,11 +55,12 @@ Public NotInheritable Class ImportacaoTabelaService
                 BulkCopy(conn, tr, MontarClassificacao(clienteId, planilhaId, tabela.Rows.Count), "dbo.tb_lancamentos_classificados")
 
                 Validar(conn, tr, planilhaId, tabela.Rows.Count, tabela.Columns.Count)
+                extra?.Invoke(conn, tr, planilhaId)
 
                 HistoricoImportacao.Registrar(
-                    conn, tr, clienteId, planilhaId, nomeOrigem, "ODBC",
-                    "IMPORTACAO", "CONCLUIDA", 1, tabela.Rows.Count,
-                    tabela.Columns.Count, "Origem ODBC somente leitura. Integridade conferida: 100%")
+                    conn, tr, clienteId, planilhaId, nomeOrigem, tipo,
+                    "IMPORTACAO", "CONCLUIDA", abas, tabela.Rows.Count,
+                    tabela.Columns.Count, mensagem)
 
                 tr.Commit()
                 Return planilhaId

@@ -26,6 +26,20 @@ Public NotInheritable Class Dialogos
         acoes(GetType(T)) = Sub(f) acao(DirectCast(f, T))
     End Sub
 
+    ''' <summary>
+    ''' Answers the file dialogs (under Mono a CommonDialog+DialogForm whose owner is the FileDialog)
+    ''' by typing these paths, quoted, in its file name box and pressing its Open button.
+    ''' </summary>
+    Public Sub AoEscolherArquivos(ParamArray caminhos As String())
+        Dim privado = BindingFlags.NonPublic Or BindingFlags.Instance
+        acoes(GetType(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic)) =
+            Sub(f)
+                Dim dialogo = f.GetType().GetField("owner", privado).GetValue(f)
+                GetType(FileDialog).GetField("fileNameComboBox", privado).GetValue(dialogo).Text = String.Join(" ", caminhos.Select(Function(c) """" & c & """"))
+                GetType(FileDialog).GetField("openSaveButton", privado).GetValue(dialogo).PerformClick()
+            End Sub
+    End Sub
+
     Public ReadOnly Property UltimaMensagem As String
         Get
             Return If(Mensagens.Count = 0, "", Mensagens(Mensagens.Count - 1))
