@@ -18,12 +18,27 @@ Public NotInheritable Class Dialogos
     Private ReadOnly relogio As New Timer With {.Interval = 20}
 
     Public Sub New()
+        UsarBancoDeTestes()
         AddHandler relogio.Tick, AddressOf Verificar
         relogio.Start()
     End Sub
 
     Public Sub AoAbrir(Of T As Form)(acao As Action(Of T))
         acoes(GetType(T)) = Sub(f) acao(DirectCast(f, T))
+    End Sub
+
+    ''' <summary>
+    ''' Answers the file dialogs (under Mono a CommonDialog+DialogForm whose owner is the FileDialog)
+    ''' by typing these paths, quoted, in its file name box and pressing its Open button.
+    ''' </summary>
+    Public Sub AoEscolherArquivos(ParamArray caminhos As String())
+        Dim privado = BindingFlags.NonPublic Or BindingFlags.Instance
+        acoes(GetType(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic)) =
+            Sub(f)
+                Dim dialogo = f.GetType().GetField("owner", privado).GetValue(f)
+                GetType(FileDialog).GetField("fileNameComboBox", privado).GetValue(dialogo).Text = String.Join(" ", caminhos.Select(Function(c) """" & c & """"))
+                GetType(FileDialog).GetField("openSaveButton", privado).GetValue(dialogo).PerformClick()
+            End Sub
     End Sub
 
     Public ReadOnly Property UltimaMensagem As String
@@ -81,7 +96,16 @@ Public Module Apoio
         Chamar(alvo, nome, Nothing, EventArgs.Empty)
     End Sub
 
+    ''' <summary>
+    ''' The tests keep their data in a database of their own (tests/executar.sh prepares it). The
+    ''' settings saved here belong to the test runner, not to the program.
+    ''' </summary>
+    Public Sub UsarBancoDeTestes()
+        Global.Gestos_Analytics_2._0.My.MySettings.Default.NomeBanco = "GestorAnalytics20_testes"
+    End Sub
+
     Public Function Escalar(sql As String, ParamArray valores As Object()) As Object
+        UsarBancoDeTestes()
         Using conn = Conexao.Abrir()
             conn.Open()
             Using cmd As New SqlCommand(sql, conn)
