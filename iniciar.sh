@@ -12,4 +12,6 @@ if [ -z "${DISPLAY:-}" ]; then
   sleep 1
 fi
 export MONO_IOMAP=all
+# The program is made for Brazilian offices: Mono takes the culture (dd/MM/yyyy dates, decimal comma) from LANG.
+export LANG=pt_BR.UTF-8
 exec mono src/bin/Debug/net48/GestosAnalytics20.exe

@@ -14,6 +14,8 @@ if [ -z "${DISPLAY:-}" ]; then
   sleep 1
 fi
 export MONO_IOMAP=all
+# The program is made for Brazilian offices: Mono takes the culture (dd/MM/yyyy dates, decimal comma) from LANG.
+export LANG=pt_BR.UTF-8
 pacotes=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 mono "$pacotes/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
   tests/GestosAnalytics20.Tests/bin/Debug/net48/GestosAnalytics20.Tests.dll -noappdomain -parallel none "$@"
