@@ -150,7 +150,7 @@ Namespace Microsoft.Data.SqlClient
             Npg.Open()
         End Sub
 
-        Public Sub Close()
+        Friend Sub Close()
             Npg.Close()
         End Sub
 
@@ -174,12 +174,6 @@ Namespace Microsoft.Data.SqlClient
             conexao = conn
             Npg = tr
         End Sub
-
-        Public ReadOnly Property Connection As SqlConnection
-            Get
-                Return conexao
-            End Get
-        End Property
 
         Public Sub Commit()
             Npg.Commit()
@@ -278,10 +272,6 @@ Namespace Microsoft.Data.SqlClient
             Return p
         End Function
 
-        Public Sub Clear()
-            lista.Clear()
-        End Sub
-
         Default Public ReadOnly Property Item(parameterName As String) As SqlParameter
             Get
                 Dim nome = parameterName.TrimStart("@"c)
@@ -309,9 +299,6 @@ Namespace Microsoft.Data.SqlClient
         Public Property CommandType As CommandType = CommandType.Text
         Public Property CommandTimeout As Integer = 30
         Public ReadOnly Property Parameters As New SqlParameterCollection
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(cmdText As String)
             CommandText = cmdText
@@ -360,13 +347,13 @@ Namespace Microsoft.Data.SqlClient
             Return npg.Read()
         End Function
 
-        Public ReadOnly Property FieldCount As Integer
+        Friend ReadOnly Property FieldCount As Integer
             Get
                 Return npg.FieldCount
             End Get
         End Property
 
-        Public Function GetName(i As Integer) As String
+        Friend Function GetName(i As Integer) As String
             Return npg.GetName(i)
         End Function
 
@@ -385,14 +372,6 @@ Namespace Microsoft.Data.SqlClient
         Friend Function TipoDoCampo(i As Integer) As Type
             Return npg.GetFieldType(i)
         End Function
-
-        Public Function IsDBNull(i As Integer) As Boolean
-            Return npg.IsDBNull(i)
-        End Function
-
-        Public Sub Close()
-            npg.Dispose()
-        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             npg.Dispose()
@@ -452,12 +431,6 @@ Namespace Microsoft.Data.SqlClient
 
     Public Enum SqlBulkCopyOptions
         [Default] = 0
-        KeepIdentity = 1
-        CheckConstraints = 2
-        TableLock = 4
-        KeepNulls = 8
-        FireTriggers = 16
-        UseInternalTransaction = 32
     End Enum
 
     Public NotInheritable Class SqlBulkCopyColumnMapping
