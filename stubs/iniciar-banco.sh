@@ -15,7 +15,8 @@ USUARIO_SO=$(id -un)
 versao=$(ls /usr/lib/postgresql | sort -n | tail -1)
 pg_lsclusters -h | grep -q "^$versao main" || pg_createcluster "$versao" main >/dev/null
 pg_ctlcluster "$versao" main start >/dev/null 2>&1 || true
-until su postgres -c "pg_isready -q"; do sleep 1; done
+for _ in $(seq 30); do su postgres -c "pg_isready -q" && break; sleep 1; done
+su postgres -c "pg_isready -q" || { echo "PostgreSQL não iniciou" >&2; exit 1; }
 
 psql_pg() { su postgres -c "PGOPTIONS=--client-min-messages=warning psql -v ON_ERROR_STOP=1 -qAt $*"; }
 psql_pg "-c \"DO \\\$\\\$ BEGIN
