@@ -99,6 +99,10 @@ Public Class ImportarDadosTestes
             Assert.Contains("não contêm linhas", d.UltimaMensagem)
         End Using
 
+        Using conn = Conexao.Abrir()
+            conn.Open()
+            HistoricoImportacao.GarantirEstrutura(conn)
+        End Using
         Assert.Equal(0L, Escalar("SELECT COUNT(*) FROM tb_importacao_historico WHERE cliente_id = @p0", cliente.Id))
     End Sub
 
