@@ -18,4 +18,8 @@ export MONO_IOMAP=all
 export LANG=pt_BR.UTF-8
 pacotes=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 mono "$pacotes/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
-  tests/GestosAnalytics20.Tests/bin/Debug/net48/GestosAnalytics20.Tests.dll -noappdomain -parallel none "$@"
+  tests/GestosAnalytics20.Tests/bin/Debug/net48/GestosAnalytics20.Tests.dll -noappdomain -parallel none "$@" | tee /tmp/gestor-testes.log || estado=$?
+# The closing line in the plain form "N passed, N failed".
+sed -nE 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/p' /tmp/gestor-testes.log |
+  awk '{ print "tests: " $1 - $2 - $3 - $4 " passed, " $2 + $3 " failed, " $4 " skipped" }'
+exit "${estado:-0}"
