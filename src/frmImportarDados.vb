@@ -187,8 +187,10 @@ Public Class frmImportarDados
             Dim mensagem = If(tipo = "EXCEL", "Abas: " & String.Join(", ", tabelas.Select(Function(t) t.TableName)) & ". ", "") &
                 "Originais preservados. Integridade conferida: 100%"
 
+            ' The file names, not their folders, identify the source, so the same files chosen again
+            ' from another folder are refused as a version already imported.
             ImportacaoTabelaService.Importar(
-                clienteId, nome, String.Join("; ", arquivos), tabela, tipo, tabelas.Count, mensagem,
+                clienteId, nome, nome, tabela, tipo, tabelas.Count, mensagem,
                 Sub(conn, tr, planilhaId)
                     ArquivoBrutoImportacao.GarantirEstrutura(conn, tr)
                     For Each arquivo In arquivos

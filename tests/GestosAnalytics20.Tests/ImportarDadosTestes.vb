@@ -69,8 +69,11 @@ Public Class ImportarDadosTestes
             Assert.Equal("1/2/6/2/1", Resumo(cliente.Id, "OFX"))
             Assert.Equal(2L, Escalar("SELECT COUNT(*) FROM tb_planilha_campos c JOIN tb_planilhas_importadas p ON p.id = c.planilha_id WHERE p.cliente_id = @p0 AND c.nome_coluna = 'TRNAMT' AND c.valor_coluna IN ('-50.00', '200.00')", cliente.Id))
 
-            ' The same file again, and two copies of one file (two originals with one hash), fail
-            ' with a FALHA event each and keep nothing.
+            ' The same file again (from another folder), and two copies of one file (two originals
+            ' with one hash), fail with a FALHA event each and keep nothing.
+            Dim copia = Path.Combine(Directory.CreateDirectory(Path.Combine(pasta, "outra")).FullName, "extrato.ofx")
+            File.Copy(ofx, copia)
+            d.AoEscolherArquivos(copia)
             tela.btnOfx.PerformClick()
             Assert.Contains("Esta versão da tabela já foi importada para este cliente.", d.UltimaMensagem)
             d.AoEscolherArquivos(xml1, Arquivo("c.xml", File.ReadAllText(xml1)))
