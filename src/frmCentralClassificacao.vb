@@ -57,6 +57,16 @@ Public Class frmCentralClassificacao
     End Sub
 
     ''' <summary>
+    ''' Under Mono, ShowDialog disables every other open form, the hosted ones too: they are enabled
+    ''' again once the central loads.
+    ''' </summary>
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        telaAutomatica.Enabled = True
+        telaManual.Enabled = True
+    End Sub
+
+    ''' <summary>
     ''' Shows the form inside a new tab. Its Load runs when the tab's controls are first created.
     ''' </summary>
     Private Sub Hospedar(tela As Form, titulo As String)

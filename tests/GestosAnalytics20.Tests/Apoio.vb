@@ -81,6 +81,30 @@ Public Module Apoio
         Return tela
     End Function
 
+    ''' <summary>
+    ''' Shows the form with ShowDialog, as the program does, and hands it to acao once it is shown
+    ''' (in its own message loop, so that d answers the message boxes it opens); acao ends by closing
+    ''' it. A failure in acao, or the form left open, closes it and is thrown here.
+    ''' </summary>
+    Public Sub Modal(Of T As Form)(d As Dialogos, tela As T, acao As Action(Of T))
+        Dim erro As Runtime.ExceptionServices.ExceptionDispatchInfo = Nothing
+        Dim fechada = False
+        AddHandler tela.FormClosing, Sub() fechada = True
+        d.AoAbrir(Of T)(Sub(f)
+                        End Sub)
+        AddHandler tela.Shown, Sub()
+                                   Try
+                                       acao(tela)
+                                       If Not fechada Then Throw New InvalidOperationException(tela.Text & ": a janela ficou aberta.")
+                                   Catch ex As Exception
+                                       erro = Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex)
+                                       tela.Close()
+                                   End Try
+                               End Sub
+        tela.ShowDialog()
+        erro?.Throw()
+    End Sub
+
     ''' <summary>Calls a private member (an event handler, say) of the object by name.</summary>
     Public Function Chamar(alvo As Object, nome As String, ParamArray argumentos As Object()) As Object
         Dim metodo = alvo.GetType().GetMethod(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static)

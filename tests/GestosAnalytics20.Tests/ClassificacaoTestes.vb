@@ -7,37 +7,41 @@ Public Class ClassificacaoTestes
     End Function
 
     <Fact>
-    Public Sub CentralClassificaManualmenteOsSelecionadosEOResumoAutomaticoOsConta()
+    Public Sub CentralMostradaComoDialogoClassificaManualmenteOsSelecionadosEOResumoAutomaticoOsConta()
         Dim c = NovoCliente()
         Dim p = Preparar(c.Id)
 
-        Using d As New Dialogos(), central = Abrir(New frmCentralClassificacao(c.Id, c.Nome))
-            Assert.Contains(c.Nome, central.Text)
-            central.abas.SelectedIndex = 1
-            Application.DoEvents()
-            Dim manual = central.telaManual
-            manual.cboPlanilha.SelectedValue = p.Planilha
-            Clicar(manual, "btnCarregarPendentes_Click")
-            manual.dgvPendentes.ClearSelection()
-            manual.dgvPendentes.Rows(0).Selected = True
-            manual.dgvPendentes.Rows(1).Selected = True
+        ' As the client central shows it: ShowDialog, the buttons pressed as a user would.
+        Using d As New Dialogos(), central As New frmCentralClassificacao(c.Id, c.Nome)
+            Modal(d, central,
+                  Sub(tela)
+                      tela.abas.SelectedIndex = 1
+                      Application.DoEvents()
+                      Dim manual = tela.telaManual
+                      manual.cboPlanilha.SelectedValue = p.Planilha
+                      manual.btnCarregarPendentes.PerformClick()
+                      manual.dgvPendentes.ClearSelection()
+                      manual.dgvPendentes.Rows(0).Selected = True
+                      manual.dgvPendentes.Rows(1).Selected = True
 
-            Clicar(manual, "btnClassificarSelecionados_Click")
-            Assert.Contains("Selecione a conta do plano.", d.UltimaMensagem)
+                      manual.btnClassificarSelecionados.PerformClick()
+                      Assert.Contains("Selecione a conta do plano.", d.UltimaMensagem)
 
-            manual.cboContaPlano.SelectedValue = p.Conta
-            Clicar(manual, "btnClassificarSelecionados_Click")
-            Assert.Equal(1, manual.dgvPendentes.Rows.Count)
+                      manual.cboContaPlano.SelectedValue = p.Conta
+                      manual.btnClassificarSelecionados.PerformClick()
+                      Assert.Equal(1, manual.dgvPendentes.Rows.Count)
+
+                      tela.abas.SelectedIndex = 0
+                      Application.DoEvents()
+                      Dim automatica = tela.telaAutomatica
+                      automatica.cboPlanilha.SelectedValue = p.Planilha
+                      automatica.btnCarregarResumo.PerformClick()
+                      Assert.Equal("Total: 3  |  Classificados: 2  |  Pendentes: 1", automatica.lblResumo.Text)
+
+                      ' Cancelar of a hosted screen closes the central it stands in.
+                      automatica.btnCancelar.PerformClick()
+                  End Sub)
             Assert.Equal(2, CInt(Escalar("SELECT COUNT(*) FROM tb_lancamentos_classificados WHERE planilha_id=@p0 AND numero_linha<3 AND status_classificacao='CLASSIFICADO' AND origem_classificacao='MANUAL' AND plano_conta_id=@p1", p.Planilha, p.Conta)))
-
-            Dim automatica = central.telaAutomatica
-            automatica.cboPlanilha.SelectedValue = p.Planilha
-            Clicar(automatica, "btnCarregarResumo_Click")
-            Assert.Equal("Total: 3  |  Classificados: 2  |  Pendentes: 1", automatica.lblResumo.Text)
-
-            ' Cancelar of a hosted screen closes the central it stands in.
-            manual.btnCancelar.PerformClick()
-            Assert.True(central.IsDisposed)
         End Using
     End Sub
 
