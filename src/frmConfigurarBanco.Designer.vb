@@ -114,6 +114,7 @@ Partial Class frmConfigurarBanco
         ' 
         ' btnTestar
         ' 
+        btnTestar.AutoSize = True
         btnTestar.Location = New Point(449, 218)
         btnTestar.Name = "btnTestar"
         btnTestar.Size = New Size(300, 28)

@@ -121,7 +121,7 @@ Partial Public Class frmFiltroColuna
             .WrapContents = False
         }
 
-        Dim btnAplicar As New Button() With {.Text = "Aplicar", .Width = 100, .Height = 34, .DialogResult = DialogResult.OK}
+        Dim btnAplicar As New Button() With {.Text = "Aplicar", .Width = 100, .Height = 34}
         Dim btnCancelar As New Button() With {.Text = "Cancelar", .Width = 100, .Height = 34, .DialogResult = DialogResult.Cancel}
         Dim btnLimpar As New Button() With {.Text = "Limpar filtro", .Width = 110, .Height = 34}
 
@@ -205,11 +205,9 @@ Partial Public Class frmFiltroColuna
             Next
         End If
 
-        ' Click runs before the form closes, so resetting DialogResult to None keeps the dialog
-        ' open after a validation message.
-        If chkAvancado.Checked AndAlso Not CriarFiltroAvancado() Then
-            DialogResult = DialogResult.None
-        End If
+        ' The dialog closes with OK only here, so it stays open after a validation message.
+        If chkAvancado.Checked AndAlso Not CriarFiltroAvancado() Then Exit Sub
+        DialogResult = DialogResult.OK
     End Sub
 
     Private Function DetectarTipo(valores As IEnumerable(Of String)) As String

@@ -52,7 +52,7 @@ Public Class frmInicio
             .Padding = New Padding(0, 18, 0, 0)
         }
 
-        ConfigurarBotao(btnClientes, "👥  Clientes", CorAzulEscuro, AddressOf AbrirClientes)
+        ConfigurarBotao(btnClientes, "Clientes", CorAzulEscuro, AddressOf AbrirClientes)
         ConfigurarBotao(btnConfigurarBanco, "⚙  Configurar banco", CorAzulEscuro, AddressOf AbrirConfiguracaoBanco)
         navegacao.Controls.Add(btnClientes)
         navegacao.Controls.Add(btnConfigurarBanco)

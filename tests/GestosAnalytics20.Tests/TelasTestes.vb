@@ -105,6 +105,27 @@ Public Class TelasTestes
     End Sub
 
     <Fact>
+    Public Sub FiltroMostradoComoDialogoFicaAbertoComAsEscolhasAposValorRecusado()
+        Using d As New Dialogos(), f As New frmFiltroColuna("C", {"10", "20", "30"}.ToList(), Nothing, Nothing)
+            Modal(d, f, Sub(tela)
+                            Dim fechou = False
+                            AddHandler tela.FormClosing, Sub() fechou = True
+                            Campo(Of CheckedListBox)(tela, "lista").SetItemChecked(0, False)
+                            Avancado(tela, "Maior que", "abc", "")
+                            tela.AcceptButton.PerformClick()
+                            Assert.Equal("Filtro numérico: Informe um primeiro valor numérico válido.", d.UltimaMensagem)
+                            Assert.False(fechou)
+
+                            Campo(Of TextBox)(tela, "txtValor1").Text = "15"
+                            tela.AcceptButton.PerformClick()
+                        End Sub)
+            Assert.Equal(DialogResult.OK, f.DialogResult)
+            Assert.Equal({"20", "30"}, f.ValoresSelecionados.OrderBy(Function(v) v))
+            Assert.Equal(15D, f.FiltroAvancado.Valor1)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExcluiImportacaoEOQueDelaDependeNumaTransacao()
         Dim cli = NovoCliente()
         Dim id = NovaImportacao(cli.Id, Tabela({"A"}, New Object() {"1"}))
