@@ -270,6 +270,12 @@ Public Class frmImportarDados
             For Each campo As Match In Regex.Matches(transacao.Groups(1).Value, "<(\w+)>([^<\r\n]*)")
                 If Not t.Columns.Contains(campo.Groups(1).Value) Then t.Columns.Add(campo.Groups(1).Value, GetType(Object))
                 linha(campo.Groups(1).Value) = campo.Groups(2).Value.Trim()
+                ' The DT... fields (yyyyMMdd[HHmmss[.xxx]][[offset:TZ]]) go on as dates, as the Excel and ODBC readers hand them.
+                Dim data As Date
+                If campo.Groups(1).Value.StartsWith("DT", StringComparison.OrdinalIgnoreCase) AndAlso
+                    Date.TryParseExact(Regex.Match(campo.Groups(2).Value, "^\s*(\d{14}|\d{8})").Groups(1).Value, {"yyyyMMddHHmmss", "yyyyMMdd"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, data) Then
+                    linha(campo.Groups(1).Value) = data
+                End If
             Next
         Next
         Return t

@@ -87,6 +87,31 @@ Public Class ImportarDadosTestes
     End Sub
 
     <Fact>
+    Public Sub LancamentoDeOfxClassificadoEntraNaDreNoMesDoDtposted()
+        Dim cliente = NovoCliente()
+        Dim ofx = Arquivo("datas.ofx", "<OFX><BANKTRANLIST>" & vbLf &
+            "<STMTTRN><DTPOSTED>20240405120000[-3:BRT]" & vbLf & "<TRNAMT>-50.00" & vbLf & "</STMTTRN>" & vbLf &
+            "<STMTTRN><DTPOSTED>20240510" & vbLf & "<TRNAMT>200.00" & vbLf & "</STMTTRN></BANKTRANLIST></OFX>")
+        Using d As New Dialogos(), tela = Abrir(New frmImportarDados With {.ClienteIdPreSelecionado = cliente.Id})
+            d.AoEscolherArquivos(ofx)
+            tela.btnOfx.PerformClick()
+        End Using
+
+        Dim planilha = Escalar("SELECT id FROM tb_planilhas_importadas WHERE cliente_id = @p0", cliente.Id)
+        Escalar("INSERT INTO tb_planilha_colunas_config(cliente_id, planilha_id, nome_coluna, funcao_campo) VALUES(@p0, @p1, 'DTPOSTED', 'DATA'), (@p0, @p1, 'TRNAMT', 'VALOR')", cliente.Id, planilha)
+        Dim conta = Escalar("INSERT INTO tb_plano_contas(cliente_id, classificacao, nome_conta) VALUES(@p0, '3.1', 'Banco'); SELECT CAST(SCOPE_IDENTITY() AS int);", cliente.Id)
+        Dim grupo = Escalar("INSERT INTO tb_dre_grupos(cliente_id, nome_grupo) VALUES(@p0, 'Receitas'); SELECT CAST(SCOPE_IDENTITY() AS int);", cliente.Id)
+        Escalar("INSERT INTO tb_dre_configuracao_contas(cliente_id, plano_conta_id, dre_grupo_id) VALUES(@p0, @p1, @p2)", cliente.Id, conta, grupo)
+        Escalar("UPDATE tb_lancamentos_classificados SET plano_conta_id = @p1, status_classificacao = 'CLASSIFICADO' WHERE planilha_id = @p0", planilha, conta)
+
+        Using d As New Dialogos(), dre = Abrir(New frmDRE With {.ClienteIdPreSelecionado = cliente.Id, .DataInicialPreSelecionada = #4/1/2024#, .DataFinalPreSelecionada = #5/1/2024#})
+            dre.btnGerar.PerformClick()
+            Dim receitas = dre.dgvDre.Rows(0).Cells.Cast(Of DataGridViewCell)().Select(Function(x) Convert.ToString(x.Value, Globalization.CultureInfo.InvariantCulture).Trim())
+            Assert.Equal({"Receitas", "-50.00", "200.00", "150.00"}, receitas)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancelarEscolhaOuArquivoSemLinhasNaoImporta()
         Dim cliente = NovoCliente()
         Dim planilha = Xlsx("planilha.xlsx", "A:Valor;1")
