@@ -10,6 +10,7 @@ Public Class frmConfigurarDRE
     Private ReadOnly _clienteId As Integer
     Private ReadOnly _nomeCliente As String
     Private _carregando As Boolean = False
+    Private _grupos As DataTable
 
     Public Sub New()
         InitializeComponent()
@@ -146,12 +147,16 @@ Public Class frmConfigurarDRE
         Dim colGrupoDRE As New DataGridViewComboBoxColumn()
         colGrupoDRE.Name = "colGrupoDRE"
         colGrupoDRE.HeaderText = "Grupo da DRE"
-        colGrupoDRE.DataPropertyName = "dre_grupo_id"
-        colGrupoDRE.DisplayMember = "nome_grupo"
-        colGrupoDRE.ValueMember = "id"
+        ' The items are the groups' names, since Mono's combo cells show and hand back the value,
+        ' not a DisplayMember: CarregarContas gives each account its group's name and the save
+        ' takes the name back to its id.
+        colGrupoDRE.DataPropertyName = "nome_grupo_dre"
         ' The group list is loaded once, when the form loads. Groups created or activated later
         ' only show up after the form is reopened.
-        colGrupoDRE.DataSource = ObterGruposDRE()
+        _grupos = ObterGruposDRE()
+        For Each grupo As DataRow In _grupos.Rows
+            colGrupoDRE.Items.Add(grupo("nome_grupo"))
+        Next
         colGrupoDRE.DisplayStyle = DataGridViewComboBoxDisplayStyle.DropDownButton
         colGrupoDRE.FlatStyle = FlatStyle.Flat
         colGrupoDRE.Width = 220
@@ -228,6 +233,11 @@ Public Class frmConfigurarDRE
 
     End Function
 
+    ''' <summary>The row of _grupos whose campo equals valor, or Nothing.</summary>
+    Private Function Grupo(campo As String, valor As Object) As DataRow
+        Return _grupos.Rows.Cast(Of DataRow)().FirstOrDefault(Function(g) Equals(g(campo), valor))
+    End Function
+
     Private Sub CarregarContas()
 
         _carregando = True
@@ -256,6 +266,11 @@ Public Class frmConfigurarDRE
                 End Using
 
             End Using
+
+            dt.Columns.Add("nome_grupo_dre", GetType(String))
+            For Each conta As DataRow In dt.Rows
+                conta("nome_grupo_dre") = Grupo("id", conta("dre_grupo_id"))?("nome_grupo")
+            Next
 
             dgvContasDRE.DataSource = dt
 
@@ -329,8 +344,10 @@ Public Class frmConfigurarDRE
                                 Continue For
                             End If
 
+                            ' A name that is not an active group keeps the id already saved.
                             Dim grupoValor As Object =
-                            row.Cells("colGrupoDRE").Value
+                            If(Grupo("nome_grupo", row.Cells("colGrupoDRE").Value)?("id"),
+                               DirectCast(row.DataBoundItem, DataRowView)("dre_grupo_id"))
 
                             ' A row with no group is skipped and any configuration already saved
                             ' for it is left in the table. Only detail accounts are counted as

@@ -255,26 +255,29 @@ Public Class TelasTestes
         Using d As New Dialogos(), tela = Abrir(New frmConfigurarDRE(cli.Id, cli.Nome))
             Dim linha = Function(c As String) tela.dgvContasDRE.Rows.Cast(Of DataGridViewRow)().Single(Function(r) r.Cells("colClassificacao").Value = c)
             Dim estado = Function(c As String) String.Join("|", {"colTipoConta", "colGrupoDRE", "colOrdem", "colExibirDetalhe", "colAtivo", "colSituacao"}.Select(Function(n) linha(c).Cells(n).Value))
-            Assert.Equal("SUPERIOR||0|True|True|ORGANIZADORA", estado("3.1.1"))
-            Assert.Equal("ANALÍTICA||0|True|True|PENDENTE", estado("3.1.1.01"))
+            Assert.Equal("SUPERIOR|-- Não definido --|0|True|True|ORGANIZADORA", estado("3.1.1"))
+            Assert.Equal("ANALÍTICA|-- Não definido --|0|True|True|PENDENTE", estado("3.1.1.01"))
 
             tela.btnClassificarAutomaticamente.PerformClick()
             Assert.StartsWith("Classificação concluída: 4 conta(s)", d.UltimaMensagem)
-            Assert.Equal("SUPERIOR||0|True|True|ORGANIZADORA", estado("3.1.1"))
-            Assert.Equal($"ANALÍTICA|{receita}|10|True|True|CONFIGURADA", estado("3.1.1.01"))
-            Assert.Equal($"ANALÍTICA|{receita}|20|True|True|CONFIGURADA", estado("3.1.1.02"))
-            Assert.Equal($"ANALÍTICA|{despesas}|10|True|True|CONFIGURADA", estado("3.2.1.01"))
-            Assert.Equal($"ANALÍTICA|{despesas}|20|True|True|CONFIGURADA", estado("3.2.3.01"))
-            Assert.Equal("ANALÍTICA||0|True|True|PENDENTE", estado("3.1.2.01"))
+            Assert.Equal("SUPERIOR|-- Não definido --|0|True|True|ORGANIZADORA", estado("3.1.1"))
+            Assert.Equal("ANALÍTICA|Receita Bruta|10|True|True|CONFIGURADA", estado("3.1.1.01"))
+            Assert.Equal("ANALÍTICA|Receita Bruta|20|True|True|CONFIGURADA", estado("3.1.1.02"))
+            Assert.Equal("ANALÍTICA|Despesas Operacionais|10|True|True|CONFIGURADA", estado("3.2.1.01"))
+            Assert.Equal("ANALÍTICA|Despesas Operacionais|20|True|True|CONFIGURADA", estado("3.2.3.01"))
+            Assert.Equal("ANALÍTICA|-- Não definido --|0|True|True|PENDENTE", estado("3.1.2.01"))
 
-            linha("3.9.01").Cells("colGrupoDRE").Value = despesas
+            ' A group is chosen as the combo cell hands it over under Mono: by the text the user picks.
+            linha("3.9.01").Cells("colGrupoDRE").Value = "Despesas Operacionais"
             linha("3.9.01").Cells("colOrdem").Value = "5"
             linha("3.9.01").Cells("colExibirDetalhe").Value = False
+            linha("3.1.1.02").Cells("colGrupoDRE").Value = "Despesas Operacionais"
             linha("3.1.1.02").Cells("colAtivo").Value = False
             tela.btnSalvar.PerformClick()
             Assert.Equal($"Configuração salva: 5 conta(s) configurada(s).{vbLf}1 conta(s) permanecem pendentes.", d.UltimaMensagem.Replace(vbCr, ""))
-            Assert.Equal($"ANALÍTICA|{despesas}|5|False|True|CONFIGURADA", estado("3.9.01"))
-            Assert.Equal($"ANALÍTICA|{receita}|20|True|False|CONFIGURADA", estado("3.1.1.02"))
+            Assert.Equal("ANALÍTICA|Despesas Operacionais|5|False|True|CONFIGURADA", estado("3.9.01"))
+            Assert.Equal("ANALÍTICA|Despesas Operacionais|20|True|False|CONFIGURADA", estado("3.1.1.02"))
+            Assert.Equal(despesas, Escalar("SELECT dre_grupo_id FROM tb_dre_configuracao_contas WHERE plano_conta_id = @p0", ids("3.1.1.02")))
         End Using
     End Sub
 
