@@ -27,8 +27,10 @@ psql_pg "-c \"GRANT $USUARIO TO \\\"$USUARIO_SO\\\"\"" 2>/dev/null || true
 if [ -z "$(psql_pg "-c \"SELECT 1 FROM pg_database WHERE datname = '$BANCO'\"")" ]; then
   psql_pg "-c 'CREATE DATABASE \"$BANCO\" OWNER $USUARIO'"
 fi
-# T-SQL's + between strings, and the dbo schema first on the path, as SQL Server resolves names.
+# T-SQL's + between strings, the dbo schema first on the path, as SQL Server resolves names, and
+# citext, the type the stand-in gives text so that it compares as SQL Server's usual collation does.
 psql_pg "-d $BANCO -c \"CREATE SCHEMA IF NOT EXISTS dbo AUTHORIZATION $USUARIO;
+  CREATE EXTENSION IF NOT EXISTS citext WITH SCHEMA public;
   ALTER DATABASE \\\"$BANCO\\\" SET search_path = dbo, public;
   DO \\\$\\\$ BEGIN
     IF NOT EXISTS (SELECT 1 FROM pg_operator o JOIN pg_namespace n ON n.oid = o.oprnamespace WHERE n.nspname = 'dbo' AND o.oprname = '+') THEN
@@ -39,6 +41,15 @@ psql_pg "-d $BANCO -c \"CREATE SCHEMA IF NOT EXISTS dbo AUTHORIZATION $USUARIO;
 dotnet build stubs/ExecutarScript/ExecutarScript.vbproj -nologo -v q -o stubs/ExecutarScript/bin/saida
 mono stubs/ExecutarScript/bin/saida/ExecutarScript.exe src/Banco/CriarBanco.sql \
   "Data Source=localhost\\SQLEXPRESS;Initial Catalog=$BANCO;User ID=$USUARIO;Password=$SENHA"
+# Text columns of tables made before the stand-in used citext become citext, their data kept.
+psql_pg "-d $BANCO" <<'SQL'
+DO $$ DECLARE c record; BEGIN
+  FOR c IN SELECT table_name, column_name FROM information_schema.columns
+           WHERE table_schema = 'dbo' AND data_type IN ('character varying', 'character', 'text') LOOP
+    EXECUTE format('ALTER TABLE dbo.%I ALTER COLUMN %I TYPE citext', c.table_name, c.column_name);
+  END LOOP;
+END $$;
+SQL
 
 # Another system's database for frmImportarOdbc, with a table of 3 rows by 4 columns, read through
 # ODBC: Driver={PostgreSQL Unicode};Server=127.0.0.1;Port=5432;Database=origem_odbc_teste;Uid=usuario_exemplo;Pwd=SENHA_PLACEHOLDER

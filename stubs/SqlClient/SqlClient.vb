@@ -2,7 +2,8 @@
 ' has no SQL Server here. It keeps the names and members that GestorAnalytics calls and hands every
 ' command to PostgreSQL through Npgsql, after TSql has translated the T-SQL forms the program uses.
 ' BIT columns are smallint in PostgreSQL: Boolean parameters are written as 1 or 0 and smallint
-' values are read back as Boolean, as SQL Server returns bit.
+' values are read back as Boolean, as SQL Server returns bit. Text parameters are citext, as the
+' character columns are (see TSql), so that they compare without regard to case.
 
 Namespace Microsoft.Data.SqlClient
 
@@ -237,9 +238,11 @@ Namespace Microsoft.Data.SqlClient
                     Case SqlDbType.VarBinary, SqlDbType.Binary, SqlDbType.Image
                         p.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Bytea
                     Case Else
-                        p.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Text
+                        p.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Citext
                         If Not IsDBNull(v) Then v = Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
                 End Select
+            ElseIf TypeOf v Is String Then
+                p.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Citext
             ElseIf TypeOf v Is DateTime Then
                 v = DateTime.SpecifyKind(DirectCast(v, DateTime), DateTimeKind.Unspecified)
             End If

@@ -41,12 +41,13 @@ Public Class RegrasClassificacaoTestes
     End Sub
 
     <Fact>
-    Public Sub RegrasClassificamAsPendentesSemTocarNaClassificacaoManual()
+    Public Sub RegrasClassificamAsPendentesSemDistinguirMaiusculasNemTocarNaClassificacaoManual()
         Dim c = NovoCliente()
         Dim c1 = Conta(c.Id, "4.1")
         Dim c2 = Conta(c.Id, "4.2")
-        Dim planilhaId = NovaImportacao(c.Id, Tabela({"FORNECEDOR"}, {"ALFA"}, {"ALFA"}, {"BETA"}, {"GAMA"}))
-        For Each regra In {("ALFA", c1), ("BETA", c2)}
+        Dim planilhaId = NovaImportacao(c.Id, Tabela({"FORNECEDOR", "Valor"}, {"ALFA", "10"}, {"ALFA", "20"}, {"BETA", "30"}, {"GAMA", "40"}))
+        ' Text compares as SQL Server's usual collation does: a rule saved for "alfa" takes "ALFA".
+        For Each regra In {("alfa", c1), ("BETA", c2)}
             Escalar("INSERT INTO tb_regras_classificacao(cliente_id, planilha_id, nome_coluna, valor_coluna, plano_conta_id) VALUES(@p0, @p1, 'FORNECEDOR', @p2, @p3)", c.Id, planilhaId, regra.Item1, regra.Item2)
         Next
 
@@ -59,6 +60,10 @@ Public Class RegrasClassificacaoTestes
             Clicar(tela, "btnExecutarClassificacao_Click")
             Dim situacao = Enumerable.Range(1, 4).Select(Function(n) CStr(Escalar("SELECT ISNULL(CAST(plano_conta_id AS varchar(10)), '-') + ':' + ISNULL(origem_classificacao, status_classificacao) FROM tb_lancamentos_classificados WHERE planilha_id = @p0 AND numero_linha = @p1", planilhaId, n)))
             Assert.Equal({$"{c2}:MANUAL", $"{c1}:AUTOMATICA", $"{c2}:AUTOMATICA", "-:PENDENTE"}, situacao)
+
+            ' The pending list picks the column imported as "Valor" for its VALOR.
+            Clicar(tela, "btnVerPendentes_Click")
+            Assert.Equal("4|40", String.Join("|", {"Linha", "Valor"}.Select(Function(n) tela.dgvResultado.Rows(0).Cells(n).Value)))
         End Using
     End Sub
 
