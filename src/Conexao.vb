@@ -8,7 +8,7 @@ Public Class Conexao
         builder.DataSource = My.Settings.ServidorBanco
         builder.InitialCatalog = My.Settings.NomeBanco
         builder.Encrypt = True
-        builder.TrustServerCertificate = True
+        builder.TrustServerCertificate = False
         builder.ConnectTimeout = 10
 
         If My.Settings.AutenticacaoWindows Then
@@ -37,7 +37,7 @@ Public Class Conexao
             builder.DataSource = servidor.Trim()
             builder.InitialCatalog = banco.Trim()
             builder.Encrypt = True
-            builder.TrustServerCertificate = True
+            builder.TrustServerCertificate = False
             builder.ConnectTimeout = 5
 
             If autenticacaoWindows Then

@@ -193,9 +193,11 @@ Partial Public Class frmCentralCliente
     Private Sub MostrarDados(sender As Object, e As EventArgs)
         lblSecao.Text = "Dados e importações"
         lblDescricao.Text = "Importe, confira, filtre e administre os dados originais do cliente."
-        ' Each stage rebuilds its cards from scratch, so switching stages never leaves cards from
-        ' the previous stage behind.
-        pnlConteudo.Controls.Clear()
+        ' Each stage rebuilds its cards from scratch. The old cards are disposed, which also takes
+        ' them off the panel, so switching stages neither leaves cards behind nor keeps their handles.
+        Do While pnlConteudo.Controls.Count > 0
+            pnlConteudo.Controls(0).Dispose()
+        Loop
 
         pnlConteudo.Controls.Add(CriarCard("01", "Importar dados", "Excel, XML e OFX com conferência de integridade.", "Nova importação", AddressOf AbrirImportacao, Color.FromArgb(42, 124, 196)))
         pnlConteudo.Controls.Add(CriarCard("02", "Conectar ao banco", "Importe tabelas de outro sistema por uma conexão ODBC somente leitura.", "Configurar conexão", AddressOf AbrirImportacaoOdbc, Color.FromArgb(0, 128, 128)))
@@ -207,21 +209,25 @@ Partial Public Class frmCentralCliente
     Private Sub MostrarClassificacao(sender As Object, e As EventArgs)
         lblSecao.Text = "Tratamento e classificação"
         lblDescricao.Text = "Converta os dados brutos em informações contábeis confiáveis."
-        pnlConteudo.Controls.Clear()
+        Do While pnlConteudo.Controls.Count > 0
+            pnlConteudo.Controls(0).Dispose()
+        Loop
 
-        pnlConteudo.Controls.Add(CriarCard("04", "Plano de contas", "Cadastre ou utilize um modelo para o cliente.", "Gerenciar plano", AddressOf AbrirPlanoContas, Color.FromArgb(209, 132, 52)))
-        pnlConteudo.Controls.Add(CriarCard("05", "Regras automáticas", "Relacione valores recorrentes às contas analíticas.", "Configurar regras", AddressOf AbrirRegras, Color.FromArgb(190, 94, 94)))
-        pnlConteudo.Controls.Add(CriarCard("06", "Classificar lançamentos", "Automático e manual em uma única área de trabalho.", "Abrir classificação", AddressOf AbrirCentralClassificacao, Color.FromArgb(48, 137, 155)))
+        pnlConteudo.Controls.Add(CriarCard("06", "Plano de contas", "Cadastre ou utilize um modelo para o cliente.", "Gerenciar plano", AddressOf AbrirPlanoContas, Color.FromArgb(209, 132, 52)))
+        pnlConteudo.Controls.Add(CriarCard("07", "Regras automáticas", "Relacione valores recorrentes às contas analíticas.", "Configurar regras", AddressOf AbrirRegras, Color.FromArgb(190, 94, 94)))
+        pnlConteudo.Controls.Add(CriarCard("08", "Classificar lançamentos", "Automático e manual em uma única área de trabalho.", "Abrir classificação", AddressOf AbrirCentralClassificacao, Color.FromArgb(48, 137, 155)))
     End Sub
 
     Private Sub MostrarResultados(sender As Object, e As EventArgs)
         lblSecao.Text = "Resultados e relatórios"
         lblDescricao.Text = "Transforme lançamentos classificados em visão gerencial."
-        pnlConteudo.Controls.Clear()
+        Do While pnlConteudo.Controls.Count > 0
+            pnlConteudo.Controls(0).Dispose()
+        Loop
 
-        pnlConteudo.Controls.Add(CriarCard("07", "Central de relatórios", "Indicadores, importações, classificação e acesso aos resultados do cliente.", "Abrir central", AddressOf AbrirCentralRelatorios, Color.FromArgb(31, 93, 163)))
-        pnlConteudo.Controls.Add(CriarCard("08", "Estrutura da DRE", "Relacione as contas aos grupos do demonstrativo.", "Configurar DRE", AddressOf AbrirConfigurarDre, Color.FromArgb(88, 112, 176)))
-        pnlConteudo.Controls.Add(CriarCard("09", "DRE Gerencial", "Resultados mensais, totais e detalhamento por conta.", "Gerar DRE", AddressOf AbrirDre, Color.FromArgb(41, 137, 99)))
+        pnlConteudo.Controls.Add(CriarCard("09", "Central de relatórios", "Indicadores, importações, classificação e acesso aos resultados do cliente.", "Abrir central", AddressOf AbrirCentralRelatorios, Color.FromArgb(31, 93, 163)))
+        pnlConteudo.Controls.Add(CriarCard("10", "Estrutura da DRE", "Relacione as contas aos grupos do demonstrativo.", "Configurar DRE", AddressOf AbrirConfigurarDre, Color.FromArgb(88, 112, 176)))
+        pnlConteudo.Controls.Add(CriarCard("11", "DRE Gerencial", "Resultados mensais, totais e detalhamento por conta.", "Gerar DRE", AddressOf AbrirDre, Color.FromArgb(41, 137, 99)))
     End Sub
 
     ''' <summary>

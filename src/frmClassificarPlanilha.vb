@@ -324,12 +324,14 @@ Public Class frmClassificarPlanilha
             Exit Sub
         End If
 
-        Dim frm As New frmRegrasClassificacao() With {
+        ' A form shown with ShowDialog is not disposed when it closes, so Using disposes it.
+        Using frm As New frmRegrasClassificacao() With {
         .ClienteIdPreSelecionado = clienteId.Value,
         .PlanilhaIdPreSelecionada = planilhaId.Value
     }
 
-        frm.ShowDialog()
+            frm.ShowDialog()
+        End Using
 
         ' The totals are re-read once the dialog closes, however it was closed.
         CarregarResumo(clienteId.Value, planilhaId.Value)

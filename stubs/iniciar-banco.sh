@@ -19,6 +19,20 @@ for _ in $(seq 30); do su postgres -c "pg_isready -q" && break; sleep 1; done
 su postgres -c "pg_isready -q" || { echo "PostgreSQL não iniciou" >&2; exit 1; }
 
 psql_pg() { su postgres -c "PGOPTIONS=--client-min-messages=warning psql -v ON_ERROR_STOP=1 -qAt $*"; }
+# With Encrypt, SQL Server's client checks the server's certificate and name: the server gets a
+# certificate for localhost from an authority of its own, which Mono's store of this machine's user trusts.
+conf=/etc/postgresql/$versao/main
+if [ ! -f "$conf/servidor.crt" ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Autoridade local do GestorAnalytics" \
+    -keyout "$conf/autoridade.key" -out "$conf/autoridade.crt" 2>/dev/null
+  openssl req -newkey rsa:2048 -nodes -subj "/CN=localhost" -keyout "$conf/servidor.key" -out "$conf/servidor.csr" 2>/dev/null
+  openssl x509 -req -in "$conf/servidor.csr" -CA "$conf/autoridade.crt" -CAkey "$conf/autoridade.key" -CAcreateserial \
+    -days 3650 -extfile <(echo "subjectAltName=DNS:localhost") -out "$conf/servidor.crt" 2>/dev/null
+  chown postgres:postgres "$conf"/servidor.*
+  chmod 600 "$conf/servidor.key"
+fi
+cert-sync --quiet --user "$conf/autoridade.crt"
+psql_pg "-c \"ALTER SYSTEM SET ssl_cert_file = '$conf/servidor.crt'\" -c \"ALTER SYSTEM SET ssl_key_file = '$conf/servidor.key'\" -c 'SELECT pg_reload_conf()'" >/dev/null
 psql_pg "-c \"DO \\\$\\\$ BEGIN
   IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO') THEN CREATE ROLE $USUARIO LOGIN PASSWORD '$SENHA'; END IF;
   IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO_SO') THEN CREATE ROLE \\\"$USUARIO_SO\\\" LOGIN; END IF;

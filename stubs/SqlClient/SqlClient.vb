@@ -126,6 +126,9 @@ Namespace Microsoft.Data.SqlClient
                 npg.Username = UserID
                 npg.Password = Password
             End If
+            ' Encrypt without TrustServerCertificate checks the server's certificate and its name, as
+            ' PostgreSQL's verify-full does, against the authorities that Mono's certificate store trusts.
+            If Encrypt AndAlso Not npg.Host.StartsWith("/") Then npg.SslMode = If(TrustServerCertificate, SslMode.Require, SslMode.VerifyFull)
 
             Return npg.ConnectionString
         End Function

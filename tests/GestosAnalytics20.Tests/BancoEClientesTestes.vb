@@ -19,14 +19,21 @@ Public Class BancoEClientesTestes
             Assert.Contains("Não foi possível conectar ao banco.", d.UltimaMensagem)
             Assert.Equal("localhost\SQLEXPRESS", config.ServidorBanco)
 
+            ' The server's certificate names localhost alone, so the address is refused.
             tela.txtServidor.Text = "127.0.0.1,5432"
+            tela.btnTestar.PerformClick()
+            Assert.Contains("Não foi possível conectar ao banco.", d.UltimaMensagem)
+
+            tela.txtServidor.Text = "localhost,5432"
             tela.btnSalvar.PerformClick()
             Assert.Contains("Configuração salva com sucesso.", d.UltimaMensagem)
         End Using
 
         Try
-            Assert.Equal("127.0.0.1,5432", config.ServidorBanco)
+            Assert.Equal("localhost,5432", config.ServidorBanco)
             Assert.True(Conexao.ConexaoDisponivel())
+            Conexao.SalvarConfiguracao("127.0.0.1,5432", config.NomeBanco, config.UsuarioBanco, config.SenhaBanco, False)
+            Assert.False(Conexao.ConexaoDisponivel())
         Finally
             Conexao.SalvarConfiguracao("localhost\SQLEXPRESS", config.NomeBanco, config.UsuarioBanco, config.SenhaBanco, False)
         End Try
