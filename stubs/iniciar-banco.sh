@@ -20,7 +20,8 @@ su postgres -c "pg_isready -q" || { echo "PostgreSQL não iniciou" >&2; exit 1; 
 
 psql_pg() { su postgres -c "PGOPTIONS=--client-min-messages=warning psql -v ON_ERROR_STOP=1 -qAt $*"; }
 # With Encrypt, SQL Server's client checks the server's certificate and name: the server gets a
-# certificate for localhost from an authority of its own, which Mono's store of this machine's user trusts.
+# certificate for localhost from an authority of its own, which this machine trusts (update-ca-certificates
+# hands it on to Mono's store too).
 conf=/etc/postgresql/$versao/main
 if [ ! -f "$conf/servidor.crt" ]; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Autoridade local do GestorAnalytics" \
@@ -31,7 +32,11 @@ if [ ! -f "$conf/servidor.crt" ]; then
   chown postgres:postgres "$conf"/servidor.*
   chmod 600 "$conf/servidor.key"
 fi
-cert-sync --quiet --user "$conf/autoridade.crt"
+confiada=/usr/local/share/ca-certificates/gestoranalytics-local.crt
+if ! cmp -s "$conf/autoridade.crt" "$confiada"; then
+  install -m 644 "$conf/autoridade.crt" "$confiada"
+  update-ca-certificates >/dev/null
+fi
 psql_pg "-c \"ALTER SYSTEM SET ssl_cert_file = '$conf/servidor.crt'\" -c \"ALTER SYSTEM SET ssl_key_file = '$conf/servidor.key'\" -c 'SELECT pg_reload_conf()'" >/dev/null
 psql_pg "-c \"DO \\\$\\\$ BEGIN
   IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$USUARIO') THEN CREATE ROLE $USUARIO LOGIN PASSWORD '$SENHA'; END IF;

@@ -127,7 +127,7 @@ Namespace Microsoft.Data.SqlClient
                 npg.Password = Password
             End If
             ' Encrypt without TrustServerCertificate checks the server's certificate and its name, as
-            ' PostgreSQL's verify-full does, against the authorities that Mono's certificate store trusts.
+            ' PostgreSQL's verify-full does, against the authorities that this machine trusts.
             If Encrypt AndAlso Not npg.Host.StartsWith("/") Then npg.SslMode = If(TrustServerCertificate, SslMode.Require, SslMode.VerifyFull)
 
             Return npg.ConnectionString
