@@ -190,14 +190,22 @@ Partial Public Class frmCentralCliente
         Return botao
     End Function
 
-    Private Sub MostrarDados(sender As Object, e As EventArgs)
-        lblSecao.Text = "Dados e importações"
-        lblDescricao.Text = "Importe, confira, filtre e administre os dados originais do cliente."
-        ' Each stage rebuilds its cards from scratch. The old cards are disposed, which also takes
-        ' them off the panel, so switching stages neither leaves cards behind nor keeps their handles.
+    ''' <summary>
+    ''' Disposes the stage's cards, which also takes them off the panel, so that no window handles
+    ''' of a stage left behind are kept.
+    ''' </summary>
+    Private Sub DescartarCards()
         Do While pnlConteudo.Controls.Count > 0
             pnlConteudo.Controls(0).Dispose()
         Loop
+    End Sub
+
+    Private Sub MostrarDados(sender As Object, e As EventArgs)
+        lblSecao.Text = "Dados e importações"
+        lblDescricao.Text = "Importe, confira, filtre e administre os dados originais do cliente."
+        ' Each stage rebuilds its cards from scratch, so switching stages never leaves cards from
+        ' the previous stage behind.
+        DescartarCards()
 
         pnlConteudo.Controls.Add(CriarCard("01", "Importar dados", "Excel, XML e OFX com conferência de integridade.", "Nova importação", AddressOf AbrirImportacao, Color.FromArgb(42, 124, 196)))
         pnlConteudo.Controls.Add(CriarCard("02", "Conectar ao banco", "Importe tabelas de outro sistema por uma conexão ODBC somente leitura.", "Configurar conexão", AddressOf AbrirImportacaoOdbc, Color.FromArgb(0, 128, 128)))
@@ -209,9 +217,7 @@ Partial Public Class frmCentralCliente
     Private Sub MostrarClassificacao(sender As Object, e As EventArgs)
         lblSecao.Text = "Tratamento e classificação"
         lblDescricao.Text = "Converta os dados brutos em informações contábeis confiáveis."
-        Do While pnlConteudo.Controls.Count > 0
-            pnlConteudo.Controls(0).Dispose()
-        Loop
+        DescartarCards()
 
         pnlConteudo.Controls.Add(CriarCard("06", "Plano de contas", "Cadastre ou utilize um modelo para o cliente.", "Gerenciar plano", AddressOf AbrirPlanoContas, Color.FromArgb(209, 132, 52)))
         pnlConteudo.Controls.Add(CriarCard("07", "Regras automáticas", "Relacione valores recorrentes às contas analíticas.", "Configurar regras", AddressOf AbrirRegras, Color.FromArgb(190, 94, 94)))
@@ -221,9 +227,7 @@ Partial Public Class frmCentralCliente
     Private Sub MostrarResultados(sender As Object, e As EventArgs)
         lblSecao.Text = "Resultados e relatórios"
         lblDescricao.Text = "Transforme lançamentos classificados em visão gerencial."
-        Do While pnlConteudo.Controls.Count > 0
-            pnlConteudo.Controls(0).Dispose()
-        Loop
+        DescartarCards()
 
         pnlConteudo.Controls.Add(CriarCard("09", "Central de relatórios", "Indicadores, importações, classificação e acesso aos resultados do cliente.", "Abrir central", AddressOf AbrirCentralRelatorios, Color.FromArgb(31, 93, 163)))
         pnlConteudo.Controls.Add(CriarCard("10", "Estrutura da DRE", "Relacione as contas aos grupos do demonstrativo.", "Configurar DRE", AddressOf AbrirConfigurarDre, Color.FromArgb(88, 112, 176)))
