@@ -14,8 +14,13 @@ USUARIO_SO=$(id -un)
 
 versao=$(ls /usr/lib/postgresql | sort -n | tail -1)
 pg_lsclusters -h | grep -q "^$versao main" || pg_createcluster "$versao" main >/dev/null
-pg_ctlcluster "$versao" main start >/dev/null 2>&1 || true
-for _ in $(seq 30); do su postgres -c "pg_isready -q" && break; sleep 1; done
+# A socket lock file that a server left when it was stopped unclean names a PID that may now be
+# another process's, and would stop every start; one that is still shutting down is waited for.
+pg_lsclusters -h | grep -q "^$versao main .* online" || rm -f /var/run/postgresql/.s.PGSQL.*.lock
+for _ in $(seq 30); do
+  su postgres -c "pg_isready -q" && break
+  pg_ctlcluster "$versao" main start >/dev/null 2>&1 || sleep 1
+done
 su postgres -c "pg_isready -q" || { echo "PostgreSQL não iniciou" >&2; exit 1; }
 
 psql_pg() { su postgres -c "PGOPTIONS=--client-min-messages=warning psql -v ON_ERROR_STOP=1 -qAt $*"; }
