@@ -229,7 +229,7 @@ Partial Public Class frmCentralCliente
         lblDescricao.Text = "Transforme lançamentos classificados em visão gerencial."
         DescartarCards()
 
-        pnlConteudo.Controls.Add(CriarCard("09", "Central de relatórios", "Indicadores, importações, classificação e acesso aos resultados do cliente.", "Abrir central", AddressOf AbrirCentralRelatorios, Color.FromArgb(31, 93, 163)))
+        pnlConteudo.Controls.Add(CriarCard("09", "Central de relatórios", "Indicadores, importações, classificação e acesso aos resultados do cliente.", "Abrir central", AddressOf AbrirCentralRelatorios, CorAzul))
         pnlConteudo.Controls.Add(CriarCard("10", "Estrutura da DRE", "Relacione as contas aos grupos do demonstrativo.", "Configurar DRE", AddressOf AbrirConfigurarDre, Color.FromArgb(88, 112, 176)))
         pnlConteudo.Controls.Add(CriarCard("11", "DRE Gerencial", "Resultados mensais, totais e detalhamento por conta.", "Gerar DRE", AddressOf AbrirDre, Color.FromArgb(41, 137, 99)))
     End Sub
