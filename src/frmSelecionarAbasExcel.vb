@@ -23,8 +23,8 @@ Public Class frmSelecionarAbasExcel
     <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IndicesSelecionados As New List(Of Integer)
 
-    Public Sub New(abAsEncontradas As List(Of AbaExcel))
-        abas = abAsEncontradas
+    Public Sub New(abasEncontradas As List(Of AbaExcel))
+        abas = abasEncontradas
         MontarTela()
     End Sub
 
@@ -51,7 +51,7 @@ Public Class frmSelecionarAbasExcel
             lista.Items.Add(aba, True)
         Next
 
-        Dim paiBotoes As New FlowLayoutPanel() With {
+        Dim painelBotoes As New FlowLayoutPanel() With {
             .Dock = DockStyle.Bottom,
             .Height = 62,
             .Padding = New Padding(10),
@@ -66,10 +66,10 @@ Public Class frmSelecionarAbasExcel
 
         ' With RightToLeft flow the first control added sits rightmost, so Continuar ends at the
         ' right edge and Marcar todas at the left.
-        paiBotoes.Controls.Add(btContinuar)
-        paiBotoes.Controls.Add(btCancelar)
-        paiBotoes.Controls.Add(btDesmarcar)
-        paiBotoes.Controls.Add(btMarcar)
+        painelBotoes.Controls.Add(btContinuar)
+        painelBotoes.Controls.Add(btCancelar)
+        painelBotoes.Controls.Add(btDesmarcar)
+        painelBotoes.Controls.Add(btMarcar)
 
         AddHandler btMarcar.Click, Sub() MarcarTodas(True)
         AddHandler btDesmarcar.Click, Sub() MarcarTodas(False)
@@ -80,7 +80,7 @@ Public Class frmSelecionarAbasExcel
         ' Docking runs in reverse order of addition, so the list added first is laid out last and
         ' fills only what the label and button panel leave.
         Controls.Add(lista)
-        Controls.Add(paiBotoes)
+        Controls.Add(painelBotoes)
         Controls.Add(lblInfo)
 
     End Sub
