@@ -317,13 +317,13 @@ Partial Public Class frmFiltroColuna
     End Function
 
     Private Function TentarDecimal(texto As String, ByRef valor As Decimal) As Boolean
-        Dim total = texto.Trim().Replace("R$", "").Trim()
+        Dim limpo = texto.Trim().Replace("R$", "").Trim()
         ' A comma means Brazilian format, e.g. "R$ 1.234,56" becomes 1234.56.
-        If total.Contains(",") Then Return Decimal.TryParse(total, NumberStyles.Any, CultureInfo.GetCultureInfo("pt-BR"), valor)
+        If limpo.Contains(",") Then Return Decimal.TryParse(limpo, NumberStyles.Any, CultureInfo.GetCultureInfo("pt-BR"), valor)
         ' Without a comma, invariant culture is tried first, so "1.234" becomes 1.234 rather than
         ' 1234.
-        Return Decimal.TryParse(total, NumberStyles.Any, CultureInfo.InvariantCulture, valor) OrElse
-               Decimal.TryParse(total, NumberStyles.Any, CultureInfo.CurrentCulture, valor)
+        Return Decimal.TryParse(limpo, NumberStyles.Any, CultureInfo.InvariantCulture, valor) OrElse
+               Decimal.TryParse(limpo, NumberStyles.Any, CultureInfo.CurrentCulture, valor)
     End Function
 
     Private Function EhData(texto As String) As Boolean
