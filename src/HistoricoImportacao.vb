@@ -74,7 +74,7 @@ Public NotInheritable Class HistoricoImportacao
             cmd.Parameters.Add("@colunas", SqlDbType.Int).Value = colunas
             ' Blank or whitespace-only messages are stored as NULL, not as empty text.
             cmd.Parameters.Add("@mensagem", SqlDbType.NVarChar, 2000).Value =
-                If(String.IsNullOrWhiteSpace(mensagem), CObj(DBNull.Value), CObj(mensagem))
+                If(String.IsNullOrWhiteSpace(mensagem), CObj(DBNull.Value), mensagem)
             cmd.ExecuteNonQuery()
         End Using
     End Sub
